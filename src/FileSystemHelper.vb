@@ -85,3 +85,17 @@ Public Class FileSystemHelper
     End Function
 
 End Class
+
+Friend Module ConcurrentDictionaryExtensions
+    ''' <summary>
+    ''' The cached value when the key is there; otherwise the awaited factory's value, stored for
+    ''' the next call.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension>
+    Friend Async Function GetOrAddAsync(Of TKey, TValue)(cache As ConcurrentDictionary(Of TKey, TValue), key As TKey, factory As Func(Of TKey, Task(Of TValue))) As Task(Of TValue)
+        Dim value As TValue
+        If cache.TryGetValue(key, value) Then Return value
+        value = Await factory(key)
+        Return cache.GetOrAdd(key, value)
+    End Function
+End Module
