@@ -30,13 +30,6 @@ Partial Public Class W1_KojiList
     ' アプリ共通設定
 
 
-    Public Property Document1 As LayoutDocument
-    Public Property Document2 As LayoutDocument
-
-    Public Property Anchorable1 As LayoutAnchorable
-    Public Property Anchorable2 As LayoutAnchorable
-    Public Property Anchorable3 As LayoutAnchorable
-
 #Region "uicontrol"
 
 

@@ -274,6 +274,7 @@ Class MainWindow
                 stb.Append("  , '積算担当' TEXT")
                 stb.Append("  , 'フォルダパス2' TEXT")
                 stb.Append("  , '予算担当' TEXT")
+                stb.Append("  , '入札金額' TEXT")
                 stb.Append("  , 'コメント' TEXT")
                 stb.Append("  , 'Map' TEXT")
                 stb.Append("  , '緯度経度' TEXT")

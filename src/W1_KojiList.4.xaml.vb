@@ -186,6 +186,10 @@ Partial Public Class W1_KojiList
     End Sub
 
     Private ReadOnly Property CTreeViewDatas As List(Of CTreeViewData)
+        Get
+            Return _CTreeViewDatas
+        End Get
+    End Property
     ''' <summary>
     ''' Shared, so every W1_KojiList instance reads and writes the same calendar list.
     ''' </summary>

@@ -181,7 +181,8 @@ Partial Public Class W1_KojiList
         Await Dispatcher.InvokeAsync(Sub()
 
                                          ' 統計情報の表示
-
+                                         List1 = New Collections.ObjectModel.ObservableCollection(Of KojiIndex)(tmpKojiIndexes)
+                                         UpdateUI(manzokuTotalCount, krTotalCount, shipperRejectedCount, unsubmittedBidCount, emptyResultCount, krTotalBiddingAmount, shipperRejectedBiddingAmount)
                                      End Sub)
     End Function
 

@@ -88,7 +88,7 @@ Partial Public Class W1_KojiList
             End Using
 
             ' The grid is refreshed only after every authority and its projects have been read.
-            Await Me.Dispatcher.InvokeAsync(AddressOf DG_Show)
+            Await Me.Dispatcher.InvokeAsync(AddressOf Tv_Koji_Loaded)
 
         End Using
 

@@ -27,13 +27,6 @@ Partial Public Class W1_KojiList
 
     'ズーム
 
-    '''' ドロップターゲット（AvalonDock)に関するソース
-    Public Property Document1 As LayoutDocument '2022.1.27
-    Public Property Document2 As LayoutDocument '2022.4.13
-    Public Property Anchorable1 As LayoutAnchorable '2022.1.27
-    Public Property Anchorable2 As LayoutAnchorable '2022.4.13
-    Public Property Anchorable3 As LayoutAnchorable '2022.4.13
-
     '追加2025.3.18  R1.6.1
     ''' <summary>
     ''' Point is a structure, so before the first assignment it holds (0,0), not Nothing.
