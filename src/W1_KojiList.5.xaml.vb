@@ -10,6 +10,7 @@ Imports System.Windows.Threading
 Imports System.Windows.Data
 Imports System.IO.Compression
 Imports System.Drawing
+Imports Drawing = System.Drawing
 Imports System.Windows.Controls.Primitives
 Imports AutoUpdaterDotNET
 
