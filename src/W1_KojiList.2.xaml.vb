@@ -207,14 +207,16 @@ Partial Public Class W1_KojiList
 
         'Dclick設定初期化
         Select Case appSettings.Dclick
-            ' Any value outside 0 to 3 leaves the radio buttons as the XAML sets them.
+            ' Any value outside 0 to 4 leaves the radio buttons as the XAML sets them.
             Case 0
                 Dclick_Edit.IsChecked = True
             Case 1
                 Dclick_Kokoku.IsChecked = True
             Case 2
-                Dclick_Sekisan.IsChecked = True
+                Dclick_Teian.IsChecked = True
             Case 3
+                Dclick_Sekisan.IsChecked = True
+            Case 4
                 Dclick_KojiInfo.IsChecked = True
             Case Else
         End Select

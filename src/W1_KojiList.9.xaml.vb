@@ -128,7 +128,7 @@ Partial Public Class W1_KojiList
 
                 If Lst_Map.IsSelected = True Then
 
-                    Txt_KojiName.Text = H3.Name.ToString
+                    Txt_KojiNameMap.Text = H3.Name.ToString
                     Txt_Maps.Text = H3.Map.ToString
                     Txt_IdoKeido.Text = H3.IdoKeido.ToString
 
