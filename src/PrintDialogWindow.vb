@@ -702,7 +702,7 @@ Public Class PrintDialogWindow
             If selectedPrinterQueue IsNot Nothing Then
                 ' PrintTicketを設定
                 Dim printTicket As New PrintTicket() With {
-            .PageOrientation = PageOrientation.Portrait,
+            .PageOrientation = If(Apps.PDFRotate, PageOrientation.Landscape, PageOrientation.Portrait),
             .CopyCount = Nud_Copies.Value ' コピー部数を設定
         }
 
