@@ -320,52 +320,6 @@ Namespace MaterialDesignThemes.Wpf
         End Sub
     End Class
 
-    ''' <summary>A toggle that opens PopupContent in a popup.</summary>
-    Public Class PopupBox
-        Inherits ContentControl
-
-        Shared Sub New()
-            DefaultStyleKeyProperty.OverrideMetadata(GetType(PopupBox), New FrameworkPropertyMetadata(GetType(PopupBox)))
-        End Sub
-
-        Public Shared ReadOnly PopupContentProperty As DependencyProperty = DependencyProperty.Register(
-            "PopupContent", GetType(Object), GetType(PopupBox), New FrameworkPropertyMetadata(Nothing))
-
-        Public Shared ReadOnly ToggleContentProperty As DependencyProperty = DependencyProperty.Register(
-            "ToggleContent", GetType(Object), GetType(PopupBox), New FrameworkPropertyMetadata("+"))
-
-        Public Shared ReadOnly IsPopupOpenProperty As DependencyProperty = DependencyProperty.Register(
-            "IsPopupOpen", GetType(Boolean), GetType(PopupBox),
-            New FrameworkPropertyMetadata(False, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault))
-
-        Public Property PopupContent As Object
-            Get
-                Return GetValue(PopupContentProperty)
-            End Get
-            Set(value As Object)
-                SetValue(PopupContentProperty, value)
-            End Set
-        End Property
-
-        Public Property ToggleContent As Object
-            Get
-                Return GetValue(ToggleContentProperty)
-            End Get
-            Set(value As Object)
-                SetValue(ToggleContentProperty, value)
-            End Set
-        End Property
-
-        Public Property IsPopupOpen As Boolean
-            Get
-                Return CBool(GetValue(IsPopupOpenProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(IsPopupOpenProperty, value)
-            End Set
-        End Property
-    End Class
-
     ''' <summary>Hint text for input controls (shown by the stand-in text box styles when empty).</summary>
     Public NotInheritable Class HintAssist
         Private Sub New()
@@ -408,23 +362,6 @@ Namespace MaterialDesignThemes.Wpf
 
         Public Shared Function GetDecorationVisibility(element As DependencyObject) As Visibility
             Return CType(element.GetValue(DecorationVisibilityProperty), Visibility)
-        End Function
-    End Class
-
-    ''' <summary>Remembers which control a context menu (item) belongs to.</summary>
-    Public NotInheritable Class ContextMenuAssist
-        Private Sub New()
-        End Sub
-
-        Public Shared ReadOnly TargetControlProperty As DependencyProperty = DependencyProperty.RegisterAttached(
-            "TargetControl", GetType(Object), GetType(ContextMenuAssist), New FrameworkPropertyMetadata(Nothing))
-
-        Public Shared Sub SetTargetControl(element As DependencyObject, value As Object)
-            element.SetValue(TargetControlProperty, value)
-        End Sub
-
-        Public Shared Function GetTargetControl(element As DependencyObject) As Object
-            Return element.GetValue(TargetControlProperty)
         End Function
     End Class
 
