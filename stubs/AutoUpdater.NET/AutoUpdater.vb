@@ -10,13 +10,13 @@ Namespace AutoUpdaterDotNET
         ''' <summary>True when the published version is newer than the running one.</summary>
         Public Property IsUpdateAvailable As Boolean
         ''' <summary>The published version (the &lt;version&gt; text), or Nothing when the check failed.</summary>
-        Public Property CurrentVersion As String
+        Friend Property CurrentVersion As String
         ''' <summary>The running program's version.</summary>
-        Public Property InstalledVersion As Version
+        Friend Property InstalledVersion As Version
         ''' <summary>The &lt;url&gt; text of the version XML, if it has one.</summary>
-        Public Property DownloadURL As String
+        Friend Property DownloadURL As String
         ''' <summary>Why the check failed; Nothing when it succeeded.</summary>
-        Public Property [Error] As Exception
+        Friend Property [Error] As Exception
     End Class
 
     ''' <summary>Takes the outcome of an update check.</summary>

@@ -11,7 +11,6 @@ Namespace AvalonDock.Controls
         Inherits TextBlock
 
         Public Sub New(model As LayoutContent)
-            Me.Model = model
             DataContext = model
             SetBinding(TextProperty, New Binding(NameOf(LayoutContent.Title)) With {.Source = model})
             SetBinding(ToolTipProperty, New Binding(NameOf(LayoutContent.ToolTip)) With {.Source = model})
@@ -23,8 +22,6 @@ Namespace AvalonDock.Controls
                 ContextMenu.Items.Add(item)
             End If
         End Sub
-
-        Public ReadOnly Property Model As LayoutContent
     End Class
 
     ''' <summary>
@@ -49,7 +46,7 @@ Namespace AvalonDock.Controls
             SetBinding(ToolTipProperty, New Binding(NameOf(LayoutContent.ToolTip)) With {.Source = model})
         End Sub
 
-        Public ReadOnly Property Model As LayoutAnchorable
+        Private ReadOnly Property Model As LayoutAnchorable
 
         Protected Overrides Sub OnPreviewMouseLeftButtonDown(e As MouseButtonEventArgs)
             MyBase.OnPreviewMouseLeftButtonDown(e)

@@ -24,11 +24,6 @@ Namespace AvalonDock
             NameOf(ActiveContent), GetType(Object), GetType(DockingManager),
             New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnActiveContentChanged))
 
-        ''' <summary>Raised after Layout is replaced.</summary>
-        Public Event LayoutChanged As EventHandler
-        ''' <summary>Raised after ActiveContent changes.</summary>
-        Public Event ActiveContentChanged As EventHandler
-
         Private ReadOnly _host As New Border()
         Private ReadOnly _contentHosts As New List(Of Border)
         Private ReadOnly _tabs As New Dictionary(Of LayoutContent, TabItem)
@@ -80,15 +75,12 @@ Namespace AvalonDock
             Dim oldRoot = TryCast(e.OldValue, LayoutRoot)
             If oldRoot IsNot Nothing Then
                 RemoveHandler oldRoot.Updated, AddressOf m.OnLayoutUpdated
-                If oldRoot.Manager Is m Then oldRoot.Manager = Nothing
             End If
             Dim newRoot = TryCast(e.NewValue, LayoutRoot)
             If newRoot IsNot Nothing Then
-                newRoot.Manager = m
                 AddHandler newRoot.Updated, AddressOf m.OnLayoutUpdated
             End If
             m.Rebuild()
-            m.RaiseLayoutChanged()
         End Sub
 
         Private Shared Sub OnActiveContentChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
@@ -101,15 +93,6 @@ Namespace AvalonDock
                 End If
                 m.SelectTab(TryCast(e.NewValue, LayoutContent))
             End If
-            m.RaiseActiveContentChanged()
-        End Sub
-
-        Private Sub RaiseLayoutChanged()
-            RaiseEvent LayoutChanged(Me, EventArgs.Empty)
-        End Sub
-
-        Private Sub RaiseActiveContentChanged()
-            RaiseEvent ActiveContentChanged(Me, EventArgs.Empty)
         End Sub
 
         ''' <summary>Changes inside the layout are gathered and shown in one rebuild.</summary>
@@ -122,7 +105,7 @@ Namespace AvalonDock
         End Sub
 
         ''' <summary>Builds the view of Layout again from scratch.</summary>
-        Public Sub Rebuild()
+        Private Sub Rebuild()
             _rebuildPending = False
             _building = True
             Try
@@ -184,10 +167,13 @@ Namespace AvalonDock
                 Dim el = parts(i).Key
                 Dim size = If(horizontal, el.DockWidth, el.DockHeight)
                 Dim cell = AddCell(grid, parts(i).Value, horizontal, size)
-                If horizontal Then DirectCast(cell, ColumnDefinition).MinWidth = el.DockMinWidth Else DirectCast(cell, RowDefinition).MinHeight = el.DockMinHeight
+                If horizontal Then DirectCast(cell, ColumnDefinition).MinWidth = MinCellSize Else DirectCast(cell, RowDefinition).MinHeight = MinCellSize
             Next
             Return grid
         End Function
+
+        ''' <summary>Smallest width (or height) of a panel's column (or row).</summary>
+        Private Const MinCellSize As Double = 25
 
         ''' <summary>Adds ui as the next column (or row) of grid; returns the column/row definition.</summary>
         Private Shared Function AddCell(grid As Grid, ui As UIElement, horizontal As Boolean, size As GridLength) As DefinitionBase

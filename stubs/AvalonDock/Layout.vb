@@ -11,17 +11,17 @@ Namespace AvalonDock.Layout
         Private _parent As LayoutElement
 
         ''' <summary>The element holding this one, or Nothing.</summary>
-        Public Property Parent As LayoutElement
+        Friend Property Parent As LayoutElement
             Get
                 Return _parent
             End Get
-            Friend Set(value As LayoutElement)
+            Set(value As LayoutElement)
                 _parent = value
             End Set
         End Property
 
         ''' <summary>The LayoutRoot at the top of the tree, or Nothing when detached.</summary>
-        Public ReadOnly Property Root As LayoutRoot
+        Friend ReadOnly Property Root As LayoutRoot
             Get
                 Dim e As LayoutElement = Me
                 While e IsNot Nothing AndAlso TypeOf e IsNot LayoutRoot
@@ -32,7 +32,7 @@ Namespace AvalonDock.Layout
         End Property
 
         ''' <summary>The direct children (empty for contents).</summary>
-        Public Overridable ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
+        Friend Overridable ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
             Get
                 Return Array.Empty(Of LayoutElement)()
             End Get
@@ -95,7 +95,7 @@ Namespace AvalonDock.Layout
         End Property
 
         ''' <summary>Height of this element's row when its panel is vertical. Default 1*.</summary>
-        Public Property DockHeight As GridLength
+        Friend Property DockHeight As GridLength
             Get
                 Return _dockHeight
             End Get
@@ -103,9 +103,6 @@ Namespace AvalonDock.Layout
                 SetField(_dockHeight, value, NameOf(DockHeight), True)
             End Set
         End Property
-
-        Public Property DockMinWidth As Double = 25
-        Public Property DockMinHeight As Double = 25
     End Class
 
     ''' <summary>Marks what a LayoutPanel may hold: panels and panes.</summary>
@@ -176,12 +173,12 @@ Namespace AvalonDock.Layout
         Private _rootPanel As LayoutPanel
 
         ''' <summary>Raised whenever anything below changes shape (children, sizes, visibility).</summary>
-        Public Event Updated As EventHandler
+        Friend Event Updated As EventHandler
 
         Public Sub New()
         End Sub
 
-        Public Sub New(panel As LayoutPanel)
+        Friend Sub New(panel As LayoutPanel)
             RootPanel = panel
         End Sub
 
@@ -199,18 +196,7 @@ Namespace AvalonDock.Layout
             End Set
         End Property
 
-        ''' <summary>The manager showing this layout, or Nothing.</summary>
-        Public Property Manager As DockingManager
-            Get
-                Return _manager
-            End Get
-            Friend Set(value As DockingManager)
-                _manager = value
-            End Set
-        End Property
-        Private _manager As DockingManager
-
-        Public Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
+        Friend Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
             Get
                 If _rootPanel Is Nothing Then Return Array.Empty(Of LayoutElement)()
                 Return {CType(_rootPanel, LayoutElement)}
@@ -238,7 +224,7 @@ Namespace AvalonDock.Layout
             Children = New LayoutElementCollection(Of ILayoutPanelElement)(Me)
         End Sub
 
-        Public Sub New(firstChild As ILayoutPanelElement)
+        Friend Sub New(firstChild As ILayoutPanelElement)
             Me.New()
             Children.Add(firstChild)
         End Sub
@@ -255,7 +241,7 @@ Namespace AvalonDock.Layout
             End Set
         End Property
 
-        Public Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
+        Friend Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
             Get
                 Return Children.Cast(Of LayoutElement)()
             End Get
@@ -275,10 +261,10 @@ Namespace AvalonDock.Layout
         Private _selectedIndex As Integer
 
         ''' <summary>The contents of the pane, in tab order.</summary>
-        Public MustOverride ReadOnly Property Contents As IList(Of LayoutContent)
+        Friend MustOverride ReadOnly Property Contents As IList(Of LayoutContent)
 
         ''' <summary>Index in Children of the selected tab. Changing it does not rebuild the view.</summary>
-        Public Property SelectedContentIndex As Integer
+        Friend Property SelectedContentIndex As Integer
             Get
                 Return _selectedIndex
             End Get
@@ -287,7 +273,7 @@ Namespace AvalonDock.Layout
             End Set
         End Property
 
-        Public ReadOnly Property SelectedContent As LayoutContent
+        Friend ReadOnly Property SelectedContent As LayoutContent
             Get
                 Dim list = Contents
                 If _selectedIndex >= 0 AndAlso _selectedIndex < list.Count Then Return list(_selectedIndex)
@@ -296,7 +282,7 @@ Namespace AvalonDock.Layout
         End Property
 
 
-        Public Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
+        Friend Overrides ReadOnly Property ChildElements As IEnumerable(Of LayoutElement)
             Get
                 Return Contents.Cast(Of LayoutElement)()
             End Get
@@ -312,14 +298,9 @@ Namespace AvalonDock.Layout
             Children = New LayoutElementCollection(Of LayoutContent)(Me)
         End Sub
 
-        Public Sub New(firstChild As LayoutContent)
-            Me.New()
-            Children.Add(firstChild)
-        End Sub
-
         Public ReadOnly Property Children As LayoutElementCollection(Of LayoutContent)
 
-        Public Overrides ReadOnly Property Contents As IList(Of LayoutContent)
+        Friend Overrides ReadOnly Property Contents As IList(Of LayoutContent)
             Get
                 Return Children
             End Get
@@ -340,14 +321,9 @@ Namespace AvalonDock.Layout
             Children = New LayoutElementCollection(Of LayoutAnchorable)(Me)
         End Sub
 
-        Public Sub New(firstChild As LayoutAnchorable)
-            Me.New()
-            Children.Add(firstChild)
-        End Sub
-
         Public ReadOnly Property Children As LayoutElementCollection(Of LayoutAnchorable)
 
-        Public Overrides ReadOnly Property Contents As IList(Of LayoutContent)
+        Friend Overrides ReadOnly Property Contents As IList(Of LayoutContent)
             Get
                 Return Children.Cast(Of LayoutContent)().ToList()
             End Get
@@ -413,13 +389,6 @@ Namespace AvalonDock.Layout
 
         Public Property CanClose As Boolean = True
         Public Property CanFloat As Boolean = True
-
-
-
-        ''' <summary>Takes the content out of the layout (the Content object is kept).</summary>
-        Public Sub Close()
-            Parent?.RemoveChild(Me)
-        End Sub
     End Class
 
     Public Class LayoutDocument
@@ -436,14 +405,13 @@ Namespace AvalonDock.Layout
         Public Property CanHide As Boolean = True
         Public Property CanAutoHide As Boolean = True
 
-        ''' <summary>A hidden anchorable stays in its pane but is not shown until Show().</summary>
-        Public Property IsHidden As Boolean
+        ''' <summary>A hidden anchorable stays in its pane but is not shown.</summary>
+        Friend Property IsHidden As Boolean
             Get
                 Return _isHidden
             End Get
             Set(value As Boolean)
                 SetField(_isHidden, value, NameOf(IsHidden))
-                RaisePropertyChanged(NameOf(IsVisible))
                 NotifyLayoutChanged()
             End Set
         End Property
@@ -458,12 +426,6 @@ Namespace AvalonDock.Layout
             End Set
         End Property
 
-        Public ReadOnly Property IsVisible As Boolean
-            Get
-                Return Not _isHidden
-            End Get
-        End Property
-
         ''' <summary>Docks an auto-hidden anchorable again, or auto-hides a docked one (if CanAutoHide).</summary>
         Public Sub ToggleAutoHide()
             If _isAutoHidden Then
@@ -471,14 +433,6 @@ Namespace AvalonDock.Layout
             ElseIf CanAutoHide Then
                 IsAutoHidden = True
             End If
-        End Sub
-
-        Public Sub Hide()
-            If CanHide Then IsHidden = True
-        End Sub
-
-        Public Sub Show()
-            IsHidden = False
         End Sub
     End Class
 

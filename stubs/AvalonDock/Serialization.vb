@@ -5,21 +5,6 @@ Imports AvalonDock.Layout
 
 Namespace AvalonDock.Layout.Serialization
 
-    ''' <summary>Raised once per content read from the file, before it is put in the new layout.</summary>
-    Public Class LayoutSerializationCallbackEventArgs
-        Inherits CancelEventArgs
-
-        Public Sub New(model As LayoutContent, previousContent As Object)
-            Me.Model = model
-            Content = previousContent
-        End Sub
-
-        ''' <summary>The element that will go into the layout.</summary>
-        Public ReadOnly Property Model As LayoutContent
-        ''' <summary>What Model will show; preset to the content found by ContentId.</summary>
-        Public Property Content As Object
-    End Class
-
     ''' <summary>
     ''' Writes and reads layouts in this form:
     ''' &lt;LayoutRoot&gt;&lt;LayoutPanel Orientation="Horizontal" DockWidth="*" DockHeight="*"&gt;
@@ -28,26 +13,16 @@ Namespace AvalonDock.Layout.Serialization
     ''' </summary>
     Public Class XmlLayoutSerializer
 
-        Public Event LayoutSerializationCallback As EventHandler(Of LayoutSerializationCallbackEventArgs)
-
         Public Sub New(manager As DockingManager)
             Me.Manager = manager
         End Sub
 
-        Public ReadOnly Property Manager As DockingManager
+        Private ReadOnly Property Manager As DockingManager
 
 #Region "Serialize"
 
         Public Sub Serialize(writer As TextWriter)
             ToXml().Save(writer)
-        End Sub
-
-        Public Sub Serialize(stream As Stream)
-            ToXml().Save(stream)
-        End Sub
-
-        Public Sub Serialize(filepath As String)
-            ToXml().Save(filepath)
         End Sub
 
         Private Function ToXml() As XDocument
@@ -94,14 +69,6 @@ Namespace AvalonDock.Layout.Serialization
 
         Public Sub Deserialize(reader As TextReader)
             Load(Function() XDocument.Load(reader))
-        End Sub
-
-        Public Sub Deserialize(stream As Stream)
-            Load(Function() XDocument.Load(stream))
-        End Sub
-
-        Public Sub Deserialize(filepath As String)
-            Load(Function() XDocument.Load(filepath))
         End Sub
 
         ' State of one Deserialize call.
@@ -198,10 +165,6 @@ Namespace AvalonDock.Layout.Serialization
                 model.ContentId = id
                 model.Title = CStr(x.Attribute("Title"))
             End If
-            Dim args As New LayoutSerializationCallbackEventArgs(model, model.Content)
-            RaiseEvent LayoutSerializationCallback(Me, args)
-            If args.Cancel Then Return Nothing
-            model.Content = args.Content
             If found Is Nothing AndAlso model.Content Is Nothing Then Return Nothing
             If found IsNot Nothing Then _used.Add(found)
             Dim a = TryCast(model, LayoutAnchorable)

@@ -5,11 +5,6 @@ Namespace AvalonDock.Themes
     ''' <summary>Base of the themes a DockingManager can hold.</summary>
     Public MustInherit Class Theme
         Inherits DependencyObject
-
-        ''' <summary>The stand-in has no theme dictionaries, so this is Nothing.</summary>
-        Public Overridable Function GetResourceUri() As Uri
-            Return Nothing
-        End Function
     End Class
 
     Public Class MetroTheme

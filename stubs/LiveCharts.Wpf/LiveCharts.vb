@@ -15,8 +15,6 @@ Namespace LiveCharts
 
     ''' <summary>One value of a series as a label function sees it.</summary>
     Public Class ChartPoint
-        ''' <summary>The point's position in its series (0 for the first value).</summary>
-        Public Property X As Double
         ''' <summary>The value.</summary>
         Public Property Y As Double
         ''' <summary>The value's share (0 to 1) of the sum of all series' values at the same position.</summary>

@@ -67,7 +67,7 @@ Namespace LiveCharts.Wpf
         ''' <summary>What would show over a hovered point; kept, not shown by this stand-in.</summary>
         Public Property DataTooltip As Object
 
-        Protected Sub OnContentChanged(sender As Object, e As EventArgs)
+        Private Sub OnContentChanged(sender As Object, e As EventArgs)
             InvalidateMeasure()
             InvalidateVisual()
         End Sub
@@ -86,7 +86,7 @@ Namespace LiveCharts.Wpf
                             total += ToDouble(other.Values(i))
                         End If
                     Next
-                    Dim point As New ChartPoint With {.X = i, .Y = y, .Participation = If(total = 0, 0, y / total)}
+                    Dim point As New ChartPoint With {.Y = y, .Participation = If(total = 0, 0, y / total)}
                     Dim label = If(s.DataLabels AndAlso s.LabelPoint IsNot Nothing, s.LabelPoint(point), y.ToString(CultureInfo.CurrentCulture))
                     Dim text = $"{s.Title}: {label?.Replace(Environment.NewLine, " ").Trim()}"
                     Yield (s, New FormattedText(text, CultureInfo.CurrentCulture, FlowDirection.LeftToRight,

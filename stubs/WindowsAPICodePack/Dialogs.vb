@@ -5,7 +5,6 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
 
     ''' <summary>How a dialog was closed.</summary>
     Public Enum CommonFileDialogResult
-        None = 0
         Ok = 1
         Cancel = 2
     End Enum
