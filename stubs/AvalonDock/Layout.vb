@@ -1,5 +1,6 @@
 ' Stand-in for AvalonDock written for TalvaVel: the layout model (root, panels, panes, contents).
 ' Hidden and auto-hidden anchorables stay in their pane with a flag set; the view leaves them out.
+' Adding an anchorable to a pane docks it.
 Namespace AvalonDock.Layout
 
     ''' <summary>Base of every layout element: parent link, change notice and tree walk.</summary>
@@ -131,6 +132,8 @@ Namespace AvalonDock.Layout
             End If
             _owner.Adopt(el)
             MyBase.InsertItem(Math.Min(index, Count), item)
+            ' An anchorable put into a pane is docked there.
+            If TypeOf _owner Is LayoutAnchorablePane Then DirectCast(el, LayoutAnchorable).IsAutoHidden = False
         End Sub
 
         Protected Overrides Sub SetItem(index As Integer, item As T)

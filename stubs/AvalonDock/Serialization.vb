@@ -136,7 +136,10 @@ Namespace AvalonDock.Layout.Serialization
                 Dim pane As New LayoutAnchorablePane()
                 For Each cx In x.Elements().Where(Function(e) e.Name.LocalName = "LayoutAnchorable")
                     Dim c = TryCast(ReadContent(cx), LayoutAnchorable)
-                    If c IsNot Nothing Then pane.Children.Add(c)
+                    If c IsNot Nothing Then
+                        pane.Children.Add(c)
+                        ReadFlags(c, cx)
+                    End If
                 Next
                 result = pane
             Else
@@ -167,14 +170,15 @@ Namespace AvalonDock.Layout.Serialization
             End If
             If found Is Nothing AndAlso model.Content Is Nothing Then Return Nothing
             If found IsNot Nothing Then _used.Add(found)
-            Dim a = TryCast(model, LayoutAnchorable)
-            If a IsNot Nothing Then
-                Dim b As Boolean
-                If Boolean.TryParse(CStr(x.Attribute("IsHidden")), b) Then a.IsHidden = b
-                If Boolean.TryParse(CStr(x.Attribute("IsAutoHidden")), b) Then a.IsAutoHidden = b
-            End If
             Return model
         End Function
+
+        ''' <summary>Restores the saved flags of an anchorable once it stands in its pane.</summary>
+        Private Shared Sub ReadFlags(a As LayoutAnchorable, x As XElement)
+            Dim b As Boolean
+            If Boolean.TryParse(CStr(x.Attribute("IsHidden")), b) Then a.IsHidden = b
+            If Boolean.TryParse(CStr(x.Attribute("IsAutoHidden")), b) Then a.IsAutoHidden = b
+        End Sub
 
         Private Shared Function TryLength(x As XElement, name As String, ByRef g As GridLength) As Boolean
             Dim s = CStr(x.Attribute(name))

@@ -3,12 +3,38 @@
 
 Namespace MaterialDesignThemes.Wpf
 
-    ''' <summary>An icon placeholder: keeps its Kind and takes up space, but draws nothing.</summary>
+    ''' <summary>
+    ''' Draws one Unicode glyph for its Kind, in its Foreground, sized to fit. Kinds missing from the
+    ''' table draw the first letter of their name.
+    ''' </summary>
     Public Class PackIcon
         Inherits Control
 
+        Private Shared ReadOnly Glyphs As New Dictionary(Of PackIconKind, String) From {
+            {PackIconKind.AlphaACircle, "Ⓐ"}, {PackIconKind.AlphaACircleOutline, "Ⓐ"},
+            {PackIconKind.ArrowCollapseAll, "⊟"}, {PackIconKind.ArrowExpandAll, "⊞"},
+            {PackIconKind.ArrowLeft, "←"}, {PackIconKind.ArrowRight, "→"}, {PackIconKind.ArrowRightBoldBox, "▶"},
+            {PackIconKind.Calendar, "▦"}, {PackIconKind.CalendarMonth, "▦"}, {PackIconKind.Check, "✓"},
+            {PackIconKind.ChevronLeft, "〈"}, {PackIconKind.ChevronRight, "〉"},
+            {PackIconKind.CircleBoxOutline, "□"}, {PackIconKind.CircleOutline, "○"}, {PackIconKind.CityVariantOutline, "▥"},
+            {PackIconKind.Close, "✕"}, {PackIconKind.CloseCircle, "●"}, {PackIconKind.EmailLockOutline, "✉"},
+            {PackIconKind.Excavator, "⚒"}, {PackIconKind.FileClockOutline, "◷"}, {PackIconKind.FilePdfBox, "▤"},
+            {PackIconKind.FolderOpen, "▭"}, {PackIconKind.FolderOutline, "▭"}, {PackIconKind.Gavel, "⚖"},
+            {PackIconKind.HelpCircle, "?"}, {PackIconKind.HelpCircleOutline, "?"}, {PackIconKind.Home, "⌂"},
+            {PackIconKind.Magnify, "⌕"}, {PackIconKind.MagnifyMinusOutline, "－"}, {PackIconKind.MagnifyPlusOutline, "＋"},
+            {PackIconKind.MedalOutline, "◎"}, {PackIconKind.MinusCircle, "−"}, {PackIconKind.Printer, "⎙"},
+            {PackIconKind.Refresh, "↻"}, {PackIconKind.Soccer, "⚽"}, {PackIconKind.TableEdit, "✎"},
+            {PackIconKind.ViewDashboardOutline, "▦"}, {PackIconKind.ViewSplitHorizontal, "⬒"}, {PackIconKind.ViewSplitVertical, "◧"}}
+
+        Private Shared ReadOnly GlyphFace As New Typeface("Segoe UI Symbol, Yu Gothic UI, Meiryo")
+
+        Shared Sub New()
+            ForegroundProperty.OverrideMetadata(GetType(PackIcon), New FrameworkPropertyMetadata(
+                SystemColors.ControlTextBrush, FrameworkPropertyMetadataOptions.Inherits Or FrameworkPropertyMetadataOptions.AffectsRender))
+        End Sub
+
         Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register(
-            "Kind", GetType(PackIconKind), GetType(PackIcon), New FrameworkPropertyMetadata(PackIconKind.None))
+            "Kind", GetType(PackIconKind), GetType(PackIcon), New FrameworkPropertyMetadata(PackIconKind.None, FrameworkPropertyMetadataOptions.AffectsRender))
 
         Public Property Kind As PackIconKind
             Get
@@ -22,6 +48,16 @@ Namespace MaterialDesignThemes.Wpf
         Protected Overrides Function MeasureOverride(constraint As Size) As Size
             Return New Size(Math.Min(16.0, constraint.Width), Math.Min(16.0, constraint.Height))
         End Function
+
+        Protected Overrides Sub OnRender(dc As DrawingContext)
+            Dim size = Math.Min(ActualWidth, ActualHeight)
+            If Kind = PackIconKind.None OrElse size <= 0 Then Return
+            Dim glyph As String = Nothing
+            If Not Glyphs.TryGetValue(Kind, glyph) Then glyph = Kind.ToString().Substring(0, 1)
+            Dim text As New FormattedText(glyph, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight,
+                                          GlyphFace, size * 0.85, Foreground, VisualTreeHelper.GetDpi(Me).PixelsPerDip)
+            dc.DrawText(text, New Point((ActualWidth - text.Width) / 2, (ActualHeight - text.Height) / 2))
+        End Sub
     End Class
 
     ''' <summary>A content area painted with the palette brushes its Mode names.</summary>
@@ -320,13 +356,19 @@ Namespace MaterialDesignThemes.Wpf
         End Sub
     End Class
 
-    ''' <summary>Hint text for input controls (shown by the stand-in text box styles when empty).</summary>
+    ''' <summary>
+    ''' Hint text for input controls. A control with a hint gets an adorner that draws it inside the
+    ''' field while the field is empty, and above it, smaller, once it holds a value or has focus.
+    ''' </summary>
     Public NotInheritable Class HintAssist
         Private Sub New()
         End Sub
 
         Public Shared ReadOnly HintProperty As DependencyProperty = DependencyProperty.RegisterAttached(
-            "Hint", GetType(Object), GetType(HintAssist), New FrameworkPropertyMetadata(Nothing))
+            "Hint", GetType(Object), GetType(HintAssist), New FrameworkPropertyMetadata(Nothing, AddressOf OnHintChanged))
+
+        Private Shared ReadOnly AdornerProperty As DependencyProperty = DependencyProperty.RegisterAttached(
+            "HintAdorner", GetType(HintAdorner), GetType(HintAssist), New FrameworkPropertyMetadata(Nothing))
 
         Public Shared Sub SetHint(element As DependencyObject, value As Object)
             element.SetValue(HintProperty, value)
@@ -335,6 +377,70 @@ Namespace MaterialDesignThemes.Wpf
         Public Shared Function GetHint(element As DependencyObject) As Object
             Return element.GetValue(HintProperty)
         End Function
+
+        Private Shared Sub OnHintChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+            Dim field = TryCast(d, Control)
+            If field Is Nothing Then Return
+            Dim adorner = TryCast(field.GetValue(AdornerProperty), HintAdorner)
+            If adorner Is Nothing Then field.SetValue(AdornerProperty, New HintAdorner(field)) Else adorner.InvalidateVisual()
+        End Sub
+
+        Private Class HintAdorner
+            Inherits Adorner
+
+            Private _layer As AdornerLayer
+
+            Public Sub New(field As Control)
+                MyBase.New(field)
+                IsHitTestVisible = False
+                field.AddHandler(TextBoxBase.TextChangedEvent, New TextChangedEventHandler(Sub(s, e) InvalidateVisual()))
+                field.AddHandler(Selector.SelectionChangedEvent, New SelectionChangedEventHandler(Sub(s, e) InvalidateVisual()))
+                AddHandler field.IsKeyboardFocusWithinChanged, Sub(s, e) InvalidateVisual()
+                AddHandler field.IsVisibleChanged, Sub(s, e) InvalidateVisual()
+                AddHandler field.Loaded, Sub(s, e) Attach()
+                AddHandler field.Unloaded, Sub(s, e) Detach()
+                If field.IsLoaded Then Attach()
+            End Sub
+
+            Private Sub Attach()
+                If _layer IsNot Nothing Then Return
+                _layer = AdornerLayer.GetAdornerLayer(AdornedElement)
+                _layer?.Add(Me)
+            End Sub
+
+            Private Sub Detach()
+                _layer?.Remove(Me)
+                _layer = Nothing
+            End Sub
+
+            Private Shared Function IsEmpty(field As Control) As Boolean
+                If TypeOf field Is TimePicker Then Return Not DirectCast(field, TimePicker).SelectedTime.HasValue
+                If TypeOf field Is ComboBox Then Return String.IsNullOrEmpty(DirectCast(field, ComboBox).Text)
+                If TypeOf field Is DatePicker Then Return Not DirectCast(field, DatePicker).SelectedDate.HasValue
+                Return String.IsNullOrEmpty(TryCast(field, TextBox)?.Text)
+            End Function
+
+            Protected Overrides Sub OnRender(dc As DrawingContext)
+                Dim field = DirectCast(AdornedElement, Control)
+                Dim hint = GetHint(field)
+                If hint Is Nothing OrElse Not field.IsVisible Then Return
+                Dim floated = field.IsKeyboardFocusWithin OrElse Not IsEmpty(field)
+                Dim text As New FormattedText(hint.ToString(), Globalization.CultureInfo.CurrentUICulture, FlowDirection.LeftToRight,
+                                              New Typeface(field.FontFamily, field.FontStyle, field.FontWeight, field.FontStretch),
+                                              If(floated, field.FontSize * 0.75, field.FontSize), field.Foreground,
+                                              VisualTreeHelper.GetDpi(Me).PixelsPerDip)
+                If floated Then
+                    Dim at As New Point(8, -text.Height / 2)
+                    Dim paper = If(TryCast(field.TryFindResource("MaterialDesignPaper"), Brush), Brushes.White)
+                    dc.DrawRectangle(paper, Nothing, New Rect(at.X - 2, at.Y, text.Width + 4, text.Height))
+                    dc.DrawText(text, at)
+                Else
+                    dc.PushOpacity(0.56)
+                    dc.DrawText(text, New Point(field.BorderThickness.Left + field.Padding.Left + 2, (field.ActualHeight - text.Height) / 2))
+                    dc.Pop()
+                End If
+            End Sub
+        End Class
     End Class
 
     ''' <summary>Text field decoration settings used by the stand-in text box styles.</summary>

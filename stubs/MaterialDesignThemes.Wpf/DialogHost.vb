@@ -4,13 +4,14 @@
 Namespace MaterialDesignThemes.Wpf
 
     ''' <summary>
-    ''' Hosts content and, on request, a modal dialog drawn over it. DialogHost.Show(content, identifier)
+    ''' Hosts content and, on request, a modal dialog in a popup over it, the content dimmed. DialogHost.Show(content, identifier)
     ''' opens content in the loaded host with that Identifier; the task completes with the CommandParameter
     ''' of CloseDialogCommand, or Nothing when the dialog is closed by a click away or by IsOpen=False.
     ''' Setting IsOpen (or executing OpenDialogCommand inside the host) shows DialogContent.
     ''' </summary>
     <TemplatePart(Name:="PART_Overlay", Type:=GetType(FrameworkElement))>
     <TemplatePart(Name:="PART_DialogPresenter", Type:=GetType(ContentPresenter))>
+    <TemplatePart(Name:="PART_Popup", Type:=GetType(Popup))>
     Public Class DialogHost
         Inherits ContentControl
 
@@ -74,6 +75,7 @@ Namespace MaterialDesignThemes.Wpf
 
         Private _overlay As FrameworkElement
         Private _presenter As ContentPresenter
+        Private _popup As Popup
         Private _shownContent As Object
         Private _pending As TaskCompletionSource(Of Object)
         Private _result As Object
@@ -174,6 +176,7 @@ Namespace MaterialDesignThemes.Wpf
             MyBase.OnApplyTemplate()
             _overlay = TryCast(GetTemplateChild("PART_Overlay"), FrameworkElement)
             _presenter = TryCast(GetTemplateChild("PART_DialogPresenter"), ContentPresenter)
+            _popup = TryCast(GetTemplateChild("PART_Popup"), Popup)
             If _overlay IsNot Nothing Then AddHandler _overlay.MouseLeftButtonDown, AddressOf Overlay_MouseDown
             UpdateVisuals()
         End Sub
@@ -181,6 +184,7 @@ Namespace MaterialDesignThemes.Wpf
         Private Sub UpdateVisuals()
             If _presenter IsNot Nothing Then _presenter.Content = If(IsOpen, _shownContent, Nothing)
             If _overlay IsNot Nothing Then _overlay.Visibility = If(IsOpen, Visibility.Visible, Visibility.Collapsed)
+            If _popup IsNot Nothing Then _popup.IsOpen = IsOpen
             If IsOpen AndAlso _presenter IsNot Nothing Then
                 Dispatcher.BeginInvoke(DispatcherPriority.Input, New Action(Sub() _presenter.MoveFocus(New TraversalRequest(FocusNavigationDirection.First))))
             End If

@@ -1,5 +1,5 @@
 ' Stand-in for MaterialDesignThemes.Wpf (the MaterialDesignInXaml library), written for TalvaVel.
-' Enumerations: icon kinds (names only), colour zone modes and the primary palette colours.
+' Enumerations: icon kinds, colour zone modes and the primary palette colours.
 
 Namespace MaterialDesignColors
 
@@ -30,7 +30,7 @@ End Namespace
 
 Namespace MaterialDesignThemes.Wpf
 
-    ''' <summary>Icon names. The stand-in PackIcon draws nothing, so only the names matter.</summary>
+    ''' <summary>Icon names; the stand-in PackIcon draws a glyph for each.</summary>
     Public Enum PackIconKind
         None
         AlphaACircle
