@@ -157,6 +157,8 @@ Class MainWindow
             QsaveXml("AppHeight", Me.RestoreBounds.Height, "Dou")
         End If
         QsaveXml("WState", Me.WindowState.ToString(), "str")
+        ' No Unloaded is raised while the application shuts down, so the list view saves its zoom and layout here.
+        TryCast(Tab_KojiList.Content, W1_KojiList)?.YourUserControl_Unloaded(Me, Nothing)
     End Sub
     Private Sub BtnCommon_Click(sender As Object, e As RoutedEventArgs)
         ' Uid must be an integer string; 0 to 4 select a tab, any other integer only closes the
@@ -532,6 +534,7 @@ Class MainWindow
     ''' </summary>
     Private Async Sub RootFolder(sender As Object, e As RoutedEventArgs)
         Dim selectedFolder As String = Nothing
+        LoadXml()
         Select Case CType(sender, Button).Name
             Case "Btn_Kroot"
                 selectedFolder = appSettings.KokokuDefault

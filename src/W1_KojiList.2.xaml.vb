@@ -134,10 +134,12 @@ Partial Public Class W1_KojiList
         End If
     End Sub
 
-    Private Sub YourUserControl_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+    Friend Sub YourUserControl_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
         '前面の（TalvaVelアプリ）閉じるようにする時、このイベントをキャッチ
 
         '1.クローズする時、appSettingsを.configファイルに保存する
+        ' Other parts may have saved settings since this view loaded them, so reload first.
+        LoadXml()
         appSettings.Zoom = zoomTransform.ScaleX
         SaveXml()
 

@@ -319,9 +319,9 @@ Partial Public Class W1_KojiList
 
     Private Sub SetupTimer(int As Integer)
         ' The interval is in minutes, so SetupTimer(10) reloads every ten minutes. Background
-        ' priority puts the reload behind input and rendering work. Each call creates its own
-        ' timer and Tick handler.
-        Dim timer = New DispatcherTimer(DispatcherPriority.Background) With {.Interval = TimeSpan.FromMinutes(int)}
+        ' priority puts the reload behind input and rendering work. Each call creates a new timer
+        ' and Tick handler, kept in the timer field so that DBAutoReload_OFF can stop it.
+        timer = New DispatcherTimer(DispatcherPriority.Background) With {.Interval = TimeSpan.FromMinutes(int)}
         AddHandler timer.Tick, Sub()
                                    DgView()
                                End Sub
