@@ -442,22 +442,27 @@ Partial Public Class W1_KojiList
     Private Sub GooglemapOpen()
 
         Dim selectedProduct As KojiIndex = DirectCast(Dg_Koji.SelectedItem, KojiIndex)
-        MapStart(selectedProduct.緯度経度)
         Txt_KojiNameMap.Text = selectedProduct.工事件名.ToString
         Lbl_KojiID.Content = selectedProduct.Id.ToString
         Txt_Maps.Text = selectedProduct.Map.ToString
 
         Lst_Map.IsSelected = True
 
+        ' The map and the coordinates only for a project that has them, so one without can be
+        ' brought here to have them set.
         Dim IdoKeido As String = selectedProduct.緯度経度.ToString
-        Dim IdoKeidoCSV() As String = IdoKeido.Split(","c)
-        ' 緯度経度 must be "latitude,longitude" with at least two parts that CDbl can read. Otherwise
-        ' this line throws before the browser tab is activated.
-        Dim latitude As Double = CDbl(IdoKeidoCSV(0))
-        Dim longitude As Double = CDbl(IdoKeidoCSV(1))
-        ' N6 gives six decimals, for example "35.5,139.25" becomes "35.500000 N ,139.250000 E". N
-        ' and E are appended whatever the sign of the numbers.
-        Txt_IdoKeido.Text = String.Format("{0:N6} N ,{1:N6} E", latitude, longitude)
+        Txt_IdoKeido.Text = ""
+        If IdoKeido <> "" Then
+            MapStart(selectedProduct.緯度経度)
+            Dim IdoKeidoCSV() As String = IdoKeido.Split(","c)
+            ' 緯度経度 must be "latitude,longitude" with at least two parts that CDbl can read. Otherwise
+            ' this line throws before the browser tab is activated.
+            Dim latitude As Double = CDbl(IdoKeidoCSV(0))
+            Dim longitude As Double = CDbl(IdoKeidoCSV(1))
+            ' N6 gives six decimals, for example "35.5,139.25" becomes "35.500000 N ,139.250000 E". N
+            ' and E are appended whatever the sign of the numbers.
+            Txt_IdoKeido.Text = String.Format("{0:N6} N ,{1:N6} E", latitude, longitude)
+        End If
 
         ' The layout must contain a LayoutDocumentPane; FirstOrDefault returns Nothing when it has
         ' none, and .Children then throws.

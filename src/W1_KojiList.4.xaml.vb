@@ -1,4 +1,5 @@
 Imports System.IO
+Imports TalvaVel.VisualBasic.Japanese
 Imports TalvaVel.UserFunctions
 Imports TalvaVel.ClsEvent
 Imports TalvaVel.ClsExcelData
@@ -155,12 +156,13 @@ Partial Public Class W1_KojiList
                     Txt_Maps.Text = Koji.Map.ToString
                     ' 緯度経度 is stored as "lat,long" in decimal degrees. For example,
                     ' "35.681236,139.767125" is shown as "35.681236 N ,139.767125 E". A value
-                    ' without a comma has no index 1.
-                    Dim latlong() As String = Koji.緯度経度.ToString.Split(CType(",", Char), StringSplitOptions.None)
-                    Dim idoText As Double = latlong(0)
-                    Dim keidoText As Double = latlong(1)
-                    Txt_IdoKeido.Text = $"{idoText:N6} N ,{keidoText:N6} E"
+                    ' without a comma has no index 1. A project without coordinates shows none.
+                    Txt_IdoKeido.Text = ""
                     If Not Koji.緯度経度 = "" Then
+                        Dim latlong() As String = Koji.緯度経度.ToString.Split(CType(",", Char), StringSplitOptions.None)
+                        Dim idoText As Double = latlong(0)
+                        Dim keidoText As Double = latlong(1)
+                        Txt_IdoKeido.Text = $"{idoText:N6} N ,{keidoText:N6} E"
                         Call MapStart(Koji.緯度経度)
                     End If
                 ElseIf Lst_Intra.IsSelected = True Then
@@ -390,8 +392,8 @@ Partial Public Class W1_KojiList
                     ' Stored in the same "lat,long" six-decimal form that CalendarViewChange
                     ' splits and MapStart uses.
                     sqlCommand.Parameters.Add(New SQLiteParameter("@Cid1", $"{ido:N6},{keido:N6}"))
-                    ' The target row is the project last loaded into the map pane by
-                    ' CalendarViewChange, not necessarily the grid's current selection.
+                    ' The target row is the project last loaded into the map pane, not
+                    ' necessarily the grid's current selection.
                     sqlCommand.Parameters.Add(New SQLiteParameter("@Cid2", Lbl_KojiID.Content.ToString))
                     sqlCommand.ExecuteNonQuery()
                 End Using
@@ -481,7 +483,7 @@ Partial Public Class W1_KojiList
             SearchKojiName = ""
         Else
             ' Only quotes are escaped, so % or _ typed by the user still act as LIKE wildcards.
-            SearchKojiName = "and 工事件名 LIKE " & SqlLiteral("%" & Txt_KojiName.Text & "%") & " "
+            SearchKojiName = "and 工事件名 LIKE " & SqlLiteral("%" & Kanaxs.Kana.ToHankaku(Txt_KojiName.Text) & "%") & " "
         End If
         '結果
         If Cmb_Result.Text = "" Then

@@ -30,6 +30,7 @@ Partial Public Class W1_KojiList
 #Region "地図情報　Get"
     ' TreeViewに表示するデータ
     Public Class CTreeViewData
+        Public Property Id As Integer
         Public Property Icon As String
         Public Property Name As String
         Public Property Level As Integer

@@ -70,7 +70,7 @@ Partial Public Class W1_KojiList
 
                                     NewChildren.Add(New CTreeViewData With {
                                     .Icon = Icon_Result,
-                                    .Name = reader_H("工事件名").ToString, .Map = reader_H("Map").ToString, .IdoKeido = reader_H("緯度経度").ToString, .Level = 1
+                                    .Id = reader_H("id"), .Name = reader_H("工事件名").ToString, .Map = reader_H("Map").ToString, .IdoKeido = reader_H("緯度経度").ToString, .Level = 1
                                                                            })
 
                                 End While
@@ -129,6 +129,7 @@ Partial Public Class W1_KojiList
                 If Lst_Map.IsSelected = True Then
 
                     Txt_KojiNameMap.Text = H3.Name.ToString
+                    Lbl_KojiID.Content = H3.Id.ToString
                     Txt_Maps.Text = H3.Map.ToString
                     Txt_IdoKeido.Text = H3.IdoKeido.ToString
 
