@@ -4,8 +4,9 @@
 Namespace MaterialDesignThemes.Wpf
 
     ''' <summary>
-    ''' Hosts content and, on request, a modal dialog in a popup over it, the content dimmed. DialogHost.Show(content, identifier)
-    ''' opens content in the loaded host with that Identifier; the task completes with the CommandParameter
+    ''' Hosts content and, on request, a modal dialog in a popup over it, the content dimmed.
+    ''' DialogHost.Show(content, identifier) opens content in the loaded host with that Identifier;
+    ''' the task completes with the CommandParameter
     ''' of CloseDialogCommand, or Nothing when the dialog is closed by a click away or by IsOpen=False.
     ''' Setting IsOpen (or executing OpenDialogCommand inside the host) shows DialogContent.
     ''' </summary>
