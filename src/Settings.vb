@@ -134,7 +134,9 @@ Public Class Settings
                 ' 既存の設定と新しい設定が同じ場合、何もしない
             Else
                 ' 型の既定値のままで新しい既定値と異なる場合は、新しい既定値に更新
-                If currentProperty.PropertyType IsNot GetType(Boolean) AndAlso
+                ' Value types keep what was saved: 0 and False are choices a user makes (SoonDays
+                ' 0, PDFMargin 0, window left 0), not unset values.
+                If Not currentProperty.PropertyType.IsValueType AndAlso
                         existingValue.Equals(GetDefault(currentProperty.PropertyType)) Then
                     currentProperty.SetValue(existingSettings, defaultValue)
                 End If

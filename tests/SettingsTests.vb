@@ -13,15 +13,15 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub UpdateKeepsUserValuesAndFillsTypeDefaultsAndNils()
-        Dim saved As New Settings With {.Theme = "Red", .SoonDays = 0, .AppWidth = 0, .Tgb_Nendo = False}
+    Public Sub UpdateKeepsUserValuesAndZerosAndFillsNils()
+        Dim saved As New Settings With {.Theme = "Red", .SoonDays = 0, .AppLeft = 0, .Tgb_Nendo = False}
         saved.SaveToXml(path)
         File.WriteAllText(path, File.ReadAllText(path).Replace("<ChEMIS />", "<ChEMIS xsi:nil=""true"" />"))
         Settings.UpdateXmlFile(path)
         Dim loaded = Settings.LoadFromXml(path)
         Assert.Equal("Red", loaded.Theme)
-        Assert.Equal(7, loaded.SoonDays)
-        Assert.Equal(1820.0, loaded.AppWidth)
+        Assert.Equal(0, loaded.SoonDays)
+        Assert.Equal(0.0, loaded.AppLeft)
         Assert.False(loaded.Tgb_Nendo)
         Assert.Equal("", loaded.ChEMIS)
         File.Delete(path)
