@@ -78,7 +78,7 @@ Public Class FileSystemHelper
                 Return Await existTask ' 실제 결과값 반환
             Else
                 ' The check task is not stopped and keeps running in the background.
-                Return False ' 타임아웃 → false
+                Throw New TimeoutException() ' 타임아웃 → false, not cached (GetOrAddAsync)
             End If
 
         End Using
@@ -89,13 +89,18 @@ End Class
 Friend Module ConcurrentDictionaryExtensions
     ''' <summary>
     ''' The cached value when the key is there; otherwise the awaited factory's value, stored for
-    ''' the next call.
+    ''' the next call. A factory that times out gives the default (False) and stores nothing, so a
+    ''' slow network folder is asked again next time.
     ''' </summary>
     <Runtime.CompilerServices.Extension>
     Friend Async Function GetOrAddAsync(Of TKey, TValue)(cache As ConcurrentDictionary(Of TKey, TValue), key As TKey, factory As Func(Of TKey, Task(Of TValue))) As Task(Of TValue)
         Dim value As TValue
         If cache.TryGetValue(key, value) Then Return value
-        value = Await factory(key)
+        Try
+            value = Await factory(key)
+        Catch ex As TimeoutException
+            Return Nothing
+        End Try
         Return cache.GetOrAdd(key, value)
     End Function
 End Module
