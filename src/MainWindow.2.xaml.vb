@@ -79,7 +79,7 @@ Partial Public Class W1_KojiList
             If appSettings.ChEMISPassword <> "" Then
                 ' If both values are set, the user name overwrites the password, so only the user
                 ' name is on the clipboard when the program opens.
-                Clipboard.SetText(appSettings.ChEMISPassword)
+                Clipboard.SetText(W4_Settigs.UnprotectPassword(appSettings.ChEMISPassword))
                 System.Threading.Thread.Sleep(500)
             End If
 
@@ -119,11 +119,11 @@ Partial Public Class W1_KojiList
     End Function
 
     ' 入札金額の文字列を整数に変換するメソッド
-    Private Function ParseBidAmount(bidAmount As String) As Integer
-        Dim bidValue As Integer
+    Private Function ParseBidAmount(bidAmount As String) As Long
+        Dim bidValue As Long
         ' Commas are stripped first, so "1,234" becomes 1234; empty, non-numeric or out-of-range
         ' text yields 0.
-        If Integer.TryParse(bidAmount.Replace(",", ""), bidValue) Then
+        If Long.TryParse(bidAmount.Replace(",", ""), bidValue) Then
             Return bidValue
         Else
             Return 0
@@ -132,16 +132,15 @@ Partial Public Class W1_KojiList
 
     ' KojiIndex オブジェクトの作成
     Private Function CreateKojiIndex(reader As SQLiteDataReader, imageUrl As String) As KojiIndex
-        ' The TryParse result is discarded; CDate runs only when TryParse succeeds, so bad text
-        ' does not throw here.
-        Dim kickoff As Date? = If(Date.TryParse(reader("Kickoff会議"), Nothing), CDate(reader("Kickoff会議")), Nothing)
-        Dim 質問1 As Date? = If(Date.TryParse(reader("質問1"), Nothing), CDate(reader("質問1")), Nothing)
-        Dim 回答1 As Date? = If(Date.TryParse(reader("回答1"), Nothing), CDate(reader("回答1")), Nothing)
-        Dim 提案 As Date? = If(Date.TryParse(reader("提案提出"), Nothing), CDate(reader("提案提出")), Nothing)
-        Dim 決裁 As Date? = If(Date.TryParse(reader("決裁会議"), Nothing), CDate(reader("決裁会議")), Nothing)
-        Dim 質問2 As Date? = If(Date.TryParse(reader("質問2"), Nothing), CDate(reader("質問2")), Nothing)
-        Dim 回答2 As Date? = If(Date.TryParse(reader("回答2"), Nothing), CDate(reader("回答2")), Nothing)
-        Dim 歩掛 As Date? = If(Date.TryParse(reader("歩掛資料"), Nothing), CDate(reader("歩掛資料")), Nothing)
+        ' Empty, null or bad date text reads as Nothing (ParseDate).
+        Dim kickoff As Date? = ParseDate(reader("Kickoff会議"))
+        Dim 質問1 As Date? = ParseDate(reader("質問1"))
+        Dim 回答1 As Date? = ParseDate(reader("回答1"))
+        Dim 提案 As Date? = ParseDate(reader("提案提出"))
+        Dim 決裁 As Date? = ParseDate(reader("決裁会議"))
+        Dim 質問2 As Date? = ParseDate(reader("質問2"))
+        Dim 回答2 As Date? = ParseDate(reader("回答2"))
+        Dim 歩掛 As Date? = ParseDate(reader("歩掛資料"))
 
         Return New KojiIndex With {
             .FileIcon = imageUrl,
@@ -194,7 +193,7 @@ Partial Public Class W1_KojiList
 
 
     ' count:結果数
-    Private Sub UpdateUI(count As Integer, HR As Integer, Sansin As Integer, FB As Integer, Misyoka As Integer, bounty As Integer, Lossbounty As Integer)
+    Private Sub UpdateUI(count As Integer, HR As Integer, Sansin As Integer, FB As Integer, Misyoka As Integer, bounty As Long, Lossbounty As Long)
 
         ' The grid is rebound on every call, but the statistics below are refreshed only when
         ' SearchFlag is 1.
@@ -228,7 +227,7 @@ Partial Public Class W1_KojiList
     End Sub
 
     ' チャートの更新メソッド
-    Private Sub UpdateCharts(HR As Integer, Sansin As Integer, FB As Integer, bounty As Integer, Lossbounty As Integer)
+    Private Sub UpdateCharts(HR As Integer, Sansin As Integer, FB As Integer, bounty As Long, Lossbounty As Long)
 
 #Region "doughnut"
 
@@ -337,7 +336,7 @@ Partial Public Class W1_KojiList
     End Function
 
     ' StackedRowSeriesの作成メソッド
-    Private Function CreateStackedRowSeries(title As String, value As Integer, strk As SolidColorBrush, back As SolidColorBrush, fore As SolidColorBrush) As StackedRowSeries
+    Private Function CreateStackedRowSeries(title As String, value As Long, strk As SolidColorBrush, back As SolidColorBrush, fore As SolidColorBrush) As StackedRowSeries
 
         ' Only the share is labelled: 300 won against 700 lost gives "30%" and "70%".
         Return New StackedRowSeries With {

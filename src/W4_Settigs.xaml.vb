@@ -1,6 +1,7 @@
 Imports Microsoft.WindowsAPICodePack.Dialogs
 Imports System.IO
 Imports System.Text
+Imports System.Security.Cryptography
 Imports System.Windows
 Imports System.Xml.Serialization
 Imports System.Xml.Linq
@@ -21,14 +22,34 @@ Partial Public Class W4_Settigs
         Txt_EigyoPath.Text = appSettings.EigyoDefault
         Txt_ChEMISPath.Text = appSettings.ChEMIS
         Txt_ChEMISUser.Text = appSettings.ChEMISUser
-        Txt_ChEMISPasseord.Text = appSettings.ChEMISPassword
+        Txt_ChEMISPasseord.Text = UnprotectPassword(appSettings.ChEMISPassword)
         OpenLoad_flag = 1
     End Sub
 
     Private Sub ChEMIS_Save()
         QsaveXml("ChEMISUser", Txt_ChEMISUser.Text, "str")
-        QsaveXml("ChEMISPassword", Txt_ChEMISPasseord.Text, "str")
+        QsaveXml("ChEMISPassword", ProtectPassword(Txt_ChEMISPasseord.Text), "str")
     End Sub
+
+    ''' <summary>
+    ''' The ChEMIS password is kept in the settings file encrypted for the Windows user (DPAPI),
+    ''' as Base64; an empty password stays empty.
+    ''' </summary>
+    Friend Shared Function ProtectPassword(plain As String) As String
+        If plain = "" Then Return ""
+        Return Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(plain), Nothing, DataProtectionScope.CurrentUser))
+    End Function
+
+    ''' <summary>
+    ''' A password saved as plain text before it was encrypted is returned as it stands.
+    ''' </summary>
+    Friend Shared Function UnprotectPassword(stored As String) As String
+        Try
+            Return Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(stored), Nothing, DataProtectionScope.CurrentUser))
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is CryptographicException
+            Return stored
+        End Try
+    End Function
 
 
 #Region "「XML」"
