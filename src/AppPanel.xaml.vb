@@ -13,19 +13,20 @@ Public Class AppPanel
             Using cmd = con.CreateCommand()
                 cmd.CommandText = "SELECT * FROM Table_App WHERE AppID = @AppID"
                 cmd.Parameters.AddWithValue("@AppID", If(CStr(Me.Tag), ""))
-                Dim dataReader = cmd.ExecuteReader()
-                While dataReader.Read()
-                    If Not dataReader("Password") = "" Then
-                        Clipboard.SetText(dataReader("Password"))
-                        ' The password stays on the clipboard for at least half a second before
-                        ' the user name replaces it. If User is empty, the password stays.
-                        Thread.Sleep(500)
-                    End If
+                Using dataReader = cmd.ExecuteReader()
+                    While dataReader.Read()
+                        If Not dataReader("Password") = "" Then
+                            Clipboard.SetText(dataReader("Password"))
+                            ' The password stays on the clipboard for at least half a second before
+                            ' the user name replaces it. If User is empty, the password stays.
+                            Thread.Sleep(500)
+                        End If
 
-                    If Not dataReader("User") = "" Then
-                        Clipboard.SetText(dataReader("User"))
-                    End If
-                End While
+                        If Not dataReader("User") = "" Then
+                            Clipboard.SetText(dataReader("User"))
+                        End If
+                    End While
+                End Using
                 cmd.Dispose()
             End Using
 
@@ -55,12 +56,21 @@ Public Class AppPanel
             End Try
 
         ElseIf DirectoryExists Then
-            Process.Start(New ProcessStartInfo(BtnApp.ToolTip) With {.UseShellExecute = True})
-            ClipboardSet()
+            Try
+                Process.Start(New ProcessStartInfo(BtnApp.ToolTip) With {.UseShellExecute = True})
+                ClipboardSet()
+            Catch ex As Win32Exception
+                mainWindow?.Snackbar1.MessageQueue.Enqueue("Canceled")
+            End Try
 
         ElseIf BtnApp.ToolTip.Contains("http") = True Then
-            Process.Start(New ProcessStartInfo(BtnApp.ToolTip) With {.UseShellExecute = True})
-            ClipboardSet()
+            ' A missing path that only contains "http" cannot be opened by the shell either.
+            Try
+                Process.Start(New ProcessStartInfo(BtnApp.ToolTip) With {.UseShellExecute = True})
+                ClipboardSet()
+            Catch ex As Win32Exception
+                mainWindow?.Snackbar1.MessageQueue.Enqueue("Apps Not Found")
+            End Try
 
         Else
             If mainWindow IsNot Nothing Then

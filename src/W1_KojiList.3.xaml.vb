@@ -533,6 +533,8 @@ Partial Public Class W1_KojiList
         ' first drag delta.
         rightClickTimer.Interval = TimeSpan.FromMilliseconds(200)
         rightClickTimer.Start()
+        ' Removed first, so one handler stays attached however often the grid is pressed.
+        RemoveHandler rightClickTimer.Tick, AddressOf RightClickTimer_Tick
         AddHandler rightClickTimer.Tick, AddressOf RightClickTimer_Tick
     End Sub
 

@@ -50,80 +50,81 @@ Partial Public Class W1_KojiList
                 Dim strSQL As String = "SELECT * FROM Table_Koji WHERE id = @Id"
                 command.CommandText = strSQL
                 command.Parameters.Add(New SQLiteParameter("@Id", Id))
-                Dim reader = command.ExecuteReader()
+                Using reader = command.ExecuteReader()
 
-                While reader.Read()
-                    '決裁会議
-                    If Not reader("決裁会議") = "" Then
-                        Dim Kanou As DateTime = reader("決裁会議")
-                        ' Using .Date drops any time part, so the marker lands on the calendar day
-                        ' itself.
-                        Dim OneCal2 As New CalendarList With {.EventDay = Kanou.Date, .Icons = "MicrosoftTeams", .Tips = "決裁会議"}
-                        List3.Add(OneCal2)
-                    End If
-                    '入札日
-                    Dim OneCal3 As New CalendarList With {.EventDay = Date.Parse(reader("入札日")), .Icons = "EmailLockOutline", .Tips = "入札日"}
-                    List3.Add(OneCal3)
-                    '開札日
-                    Dim OneCal4 As New CalendarList With {.EventDay = Date.Parse(reader("開札日")), .Icons = "Gavel", .Tips = "開札日"}
-                    List3.Add(OneCal4)
-                    '質問2
-                    Dim OneCal5 As New CalendarList
-                    If Not reader("質問2") = "" Then
-                        OneCal5.EventDay = Date.Parse(reader("質問2"))
-                        OneCal5.Icons = "HelpCircle"
-                        OneCal5.Tips = "質問2"
-                        List3.Add(OneCal5)
-                    End If
-                    '回答2
-                    Dim OneCal6 As New CalendarList
-                    If Not reader("回答2") = "" Then
-                        OneCal6.EventDay = Date.Parse(reader("回答2"))
-                        OneCal6.Icons = "AlphaACircle"
-                        OneCal6.Tips = "回答2"
-                        List3.Add(OneCal6)
-                    End If
-                    '歩掛資料
-                    Dim OneCal7 As New CalendarList
-                    If Not reader("歩掛資料") = "" Then
-                        OneCal7.EventDay = Date.Parse(reader("歩掛資料"))
-                        OneCal7.Icons = "Excavator"
-                        OneCal7.Tips = "歩掛資料"
-                        List3.Add(OneCal7)
-                    End If
-                    'キックオフ会議
-                    Dim OneCal8 As New CalendarList
-                    If Not reader("Kickoff会議") = "" Then
-                        OneCal8.EventDay = Date.Parse(reader("Kickoff会議"))
-                        OneCal8.Icons = "Soccer"
-                        OneCal8.Tips = "Kickoff会議"
-                        List3.Add(OneCal8)
-                    End If
-                    '質問1
-                    Dim OneCal11 As New CalendarList
-                    If Not reader("質問1") = "" Then
-                        OneCal11.EventDay = Date.Parse(reader("質問1"))
-                        OneCal11.Icons = "HelpCircleOutline"
-                        OneCal11.Tips = "質問1"
-                        List3.Add(OneCal11)
-                    End If
-                    '回答1
-                    Dim OneCal12 As New CalendarList
-                    If Not reader("回答1") = "" Then
-                        OneCal12.EventDay = Date.Parse(reader("回答1"))
-                        OneCal12.Icons = "AlphaACircleOutline"
-                        OneCal12.Tips = "回答1"
-                        List3.Add(OneCal12)
-                    End If
-                    '提案提出
-                    Dim OneCal13 As New CalendarList
-                    If Not reader("提案提出") = "" Then
-                        OneCal13.EventDay = Date.Parse(reader("提案提出"))
-                        OneCal13.Icons = "FileClockOutline"
-                        OneCal13.Tips = "提案提出"
-                        List3.Add(OneCal13)
-                    End If
-                End While
+                    While reader.Read()
+                        '決裁会議
+                        If Not reader("決裁会議") = "" Then
+                            Dim Kanou As DateTime = reader("決裁会議")
+                            ' Using .Date drops any time part, so the marker lands on the calendar day
+                            ' itself.
+                            Dim OneCal2 As New CalendarList With {.EventDay = Kanou.Date, .Icons = "MicrosoftTeams", .Tips = "決裁会議"}
+                            List3.Add(OneCal2)
+                        End If
+                        '入札日
+                        Dim OneCal3 As New CalendarList With {.EventDay = Date.Parse(reader("入札日")), .Icons = "EmailLockOutline", .Tips = "入札日"}
+                        List3.Add(OneCal3)
+                        '開札日
+                        Dim OneCal4 As New CalendarList With {.EventDay = Date.Parse(reader("開札日")), .Icons = "Gavel", .Tips = "開札日"}
+                        List3.Add(OneCal4)
+                        '質問2
+                        Dim OneCal5 As New CalendarList
+                        If Not reader("質問2") = "" Then
+                            OneCal5.EventDay = Date.Parse(reader("質問2"))
+                            OneCal5.Icons = "HelpCircle"
+                            OneCal5.Tips = "質問2"
+                            List3.Add(OneCal5)
+                        End If
+                        '回答2
+                        Dim OneCal6 As New CalendarList
+                        If Not reader("回答2") = "" Then
+                            OneCal6.EventDay = Date.Parse(reader("回答2"))
+                            OneCal6.Icons = "AlphaACircle"
+                            OneCal6.Tips = "回答2"
+                            List3.Add(OneCal6)
+                        End If
+                        '歩掛資料
+                        Dim OneCal7 As New CalendarList
+                        If Not reader("歩掛資料") = "" Then
+                            OneCal7.EventDay = Date.Parse(reader("歩掛資料"))
+                            OneCal7.Icons = "Excavator"
+                            OneCal7.Tips = "歩掛資料"
+                            List3.Add(OneCal7)
+                        End If
+                        'キックオフ会議
+                        Dim OneCal8 As New CalendarList
+                        If Not reader("Kickoff会議") = "" Then
+                            OneCal8.EventDay = Date.Parse(reader("Kickoff会議"))
+                            OneCal8.Icons = "Soccer"
+                            OneCal8.Tips = "Kickoff会議"
+                            List3.Add(OneCal8)
+                        End If
+                        '質問1
+                        Dim OneCal11 As New CalendarList
+                        If Not reader("質問1") = "" Then
+                            OneCal11.EventDay = Date.Parse(reader("質問1"))
+                            OneCal11.Icons = "HelpCircleOutline"
+                            OneCal11.Tips = "質問1"
+                            List3.Add(OneCal11)
+                        End If
+                        '回答1
+                        Dim OneCal12 As New CalendarList
+                        If Not reader("回答1") = "" Then
+                            OneCal12.EventDay = Date.Parse(reader("回答1"))
+                            OneCal12.Icons = "AlphaACircleOutline"
+                            OneCal12.Tips = "回答1"
+                            List3.Add(OneCal12)
+                        End If
+                        '提案提出
+                        Dim OneCal13 As New CalendarList
+                        If Not reader("提案提出") = "" Then
+                            OneCal13.EventDay = Date.Parse(reader("提案提出"))
+                            OneCal13.Icons = "FileClockOutline"
+                            OneCal13.Tips = "提案提出"
+                            List3.Add(OneCal13)
+                        End If
+                    End While
+                End Using
                 command.Dispose()
             End Using
             connection.Close()
@@ -407,6 +408,7 @@ Partial Public Class W1_KojiList
 
         Catch ex As Exception
             ' エラーが発生した場合の処理
+            mainWindow?.Snackbar1.MessageQueue.Enqueue("緯度経度を登録できませんでした。")
         End Try
     End Sub
     Private Sub CancelBtn()
@@ -539,11 +541,12 @@ Partial Public Class W1_KojiList
             Using command = connection.CreateCommand
                 Dim strSQL As String = "SELECT DISTINCT 年度 FROM Table_Koji"
                 command.CommandText = strSQL
-                Dim reader = command.ExecuteReader()
-                While reader.Read()
-                    Dim Str As String = reader("年度")
-                    Cmb_Nendo.Items.Add(Str)
-                End While
+                Using reader = command.ExecuteReader()
+                    While reader.Read()
+                        Dim Str As String = reader("年度")
+                        Cmb_Nendo.Items.Add(Str)
+                    End While
+                End Using
                 connection.Close()
                 connection.Dispose()
                 command.Dispose()
@@ -570,11 +573,12 @@ Partial Public Class W1_KojiList
             Using command = connection.CreateCommand
                 Dim strSQL As String = "SELECT DISTINCT 発注者 FROM Table_Koji " & SearchKikan & "order by 発注者 desc"
                 command.CommandText = strSQL
-                Dim reader = command.ExecuteReader()
-                While reader.Read()
-                    Dim Str As String = reader("発注者")
-                    Cmb_Hacchusya.Items.Add(Str)
-                End While
+                Using reader = command.ExecuteReader()
+                    While reader.Read()
+                        Dim Str As String = reader("発注者")
+                        Cmb_Hacchusya.Items.Add(Str)
+                    End While
+                End Using
                 connection.Close()
                 connection.Dispose()
                 command.Dispose()
@@ -601,22 +605,23 @@ Partial Public Class W1_KojiList
             Using command = connection.CreateCommand
                 Dim strSQL As String = "SELECT DISTINCT 提案担当 FROM Table_Koji " + SearchKikan + "order by 提案担当 asc"
                 command.CommandText = strSQL
-                Dim reader = command.ExecuteReader()
-                While reader.Read()
-                    ' Only values containing "・" are added. They are split at the first "・" into
-                    ' two names, and a name already in the list is not added again.
-                    If 0 <= reader("提案担当").IndexOf("・") Then
-                        Dim index As Integer = reader("提案担当").IndexOf("・")
-                        Dim part1 As String = reader("提案担当").Substring(0, index)
-                        Dim part2 As String = reader("提案担当").Substring(index + 1)
-                        If Not Cmb_Gtanto.Items.Contains(part1) Then
-                            Cmb_Gtanto.Items.Add(part1)
+                Using reader = command.ExecuteReader()
+                    While reader.Read()
+                        ' Only values containing "・" are added. They are split at the first "・" into
+                        ' two names, and a name already in the list is not added again.
+                        If 0 <= reader("提案担当").IndexOf("・") Then
+                            Dim index As Integer = reader("提案担当").IndexOf("・")
+                            Dim part1 As String = reader("提案担当").Substring(0, index)
+                            Dim part2 As String = reader("提案担当").Substring(index + 1)
+                            If Not Cmb_Gtanto.Items.Contains(part1) Then
+                                Cmb_Gtanto.Items.Add(part1)
+                            End If
+                            If Not Cmb_Gtanto.Items.Contains(part2) Then
+                                Cmb_Gtanto.Items.Add(part2)
+                            End If
                         End If
-                        If Not Cmb_Gtanto.Items.Contains(part2) Then
-                            Cmb_Gtanto.Items.Add(part2)
-                        End If
-                    End If
-                End While
+                    End While
+                End Using
                 command.Dispose()
             End Using
 

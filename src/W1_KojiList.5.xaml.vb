@@ -50,21 +50,23 @@ Partial Public Class W1_KojiList
             Using cmd As SQLiteCommand = conn.CreateCommand
                 cmd.CommandText = "SELECT DISTINCT 積算担当 FROM Table_Koji " & KikanWhere(cmd) & "order by 積算担当 asc"
                 reader = cmd.ExecuteReader()
-                Do While reader.Read()
+                Using reader
+                    Do While reader.Read()
 
-                    ' Only values containing "・" are used; values without it are skipped. Each is
-                    ' split at the first "・", e.g. "A・B・C" adds "A" and "B・C". Contains keeps a
-                    ' name from appearing twice when it turns up in several pairs.
-                    If 0 <= reader.Item("積算担当").IndexOf("・") Then
-                        Dim tpt1 As Integer = reader.Item("積算担当").IndexOf("・")
-                        Dim str1 As String = reader.Item("積算担当").Substring(0, tpt1)
-                        Dim str2 As String = reader.Item("積算担当").Substring(tpt1 + 1)
+                        ' Only values containing "・" are used; values without it are skipped. Each is
+                        ' split at the first "・", e.g. "A・B・C" adds "A" and "B・C". Contains keeps a
+                        ' name from appearing twice when it turns up in several pairs.
+                        If 0 <= reader.Item("積算担当").IndexOf("・") Then
+                            Dim tpt1 As Integer = reader.Item("積算担当").IndexOf("・")
+                            Dim str1 As String = reader.Item("積算担当").Substring(0, tpt1)
+                            Dim str2 As String = reader.Item("積算担当").Substring(tpt1 + 1)
 
-                        If Cmb_Stanto.Items.Contains(str1) = False Then Cmb_Stanto.Items.Add(str1)
-                        If Cmb_Stanto.Items.Contains(str2) = False Then Cmb_Stanto.Items.Add(str2)
+                            If Cmb_Stanto.Items.Contains(str1) = False Then Cmb_Stanto.Items.Add(str1)
+                            If Cmb_Stanto.Items.Contains(str2) = False Then Cmb_Stanto.Items.Add(str2)
 
-                    End If
-                Loop
+                        End If
+                    Loop
+                End Using
                 cmd.Dispose()
             End Using
             conn.Close()
@@ -82,12 +84,14 @@ Partial Public Class W1_KojiList
             Using cmd As SQLiteCommand = conn.CreateCommand
                 cmd.CommandText = "SELECT DISTINCT 予算担当 FROM Table_Koji " & KikanWhere(cmd) & "order by 予算担当 asc"
                 reader = cmd.ExecuteReader()
-                Do While reader.Read()
-                    ' Empty values are left out. DISTINCT in the query already removes repeats.
-                    If Not reader.Item("予算担当") = "" Then
-                        Cmb_Ytanto.Items.Add(reader.Item("予算担当"))
-                    End If
-                Loop
+                Using reader
+                    Do While reader.Read()
+                        ' Empty values are left out. DISTINCT in the query already removes repeats.
+                        If Not reader.Item("予算担当") = "" Then
+                            Cmb_Ytanto.Items.Add(reader.Item("予算担当"))
+                        End If
+                    Loop
+                End Using
                 cmd.Dispose()
             End Using
             conn.Close()
@@ -242,11 +246,10 @@ Partial Public Class W1_KojiList
     End Sub
 
     Private Sub SoondaysTextChanged(sender As Object, e As TextChangedEventArgs)
-        ' An emptied box is not saved, so the previous SoonDays value stays in the file.
-        If Not Txt_Soondays.Text = "" Then
+        ' An emptied box, or text that is not a whole number in the Int32 range, is not saved, so
+        ' the previous SoonDays value stays in the file.
+        If Integer.TryParse(Txt_Soondays.Text, Nothing) Then
             If OpenLoad_flag = 1 Then
-                ' Integer.Parse throws for text that is not a whole number or is beyond the Int32
-                ' range.
                 QsaveXml("SoonDays", Txt_Soondays.Text, "int")
                 DgView()
             End If

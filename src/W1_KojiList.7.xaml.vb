@@ -131,8 +131,8 @@ Partial Public Class W1_KojiList
         Dim unsubmittedBidCount As Integer = 0  '-
         Dim emptyResultCount As Integer = 0  '何もないのは？
 
-        Dim krTotalBiddingAmount As Integer = 0
-        Dim shipperRejectedBiddingAmount As Integer = 0  '●
+        Dim krTotalBiddingAmount As Long = 0
+        Dim shipperRejectedBiddingAmount As Long = 0  '●
 
         ' SQLite接続文字列を生成
         Dim connectionString As String = $"Data Source={appSettings.DBPath}"
@@ -145,7 +145,7 @@ Partial Public Class W1_KojiList
             command.Parameters.AddRange(parameters)
             Using reader As SQLiteDataReader = CType(Await command.ExecuteReaderAsync(), SQLiteDataReader)
                 Dim imageUrl As String
-                Dim zhinochinAmount As Integer
+                Dim zhinochinAmount As Long
                 Dim kekkaValue As String
 
                 While Await reader.ReadAsync()

@@ -39,13 +39,14 @@ Partial Public Class W1_KojiList : Inherits UserControl
 
             ' When the folder is not found, its parent is tried next, e.g. a missing C:\A\B opens
             ' C:\A with a notice. A Nothing or empty path makes Directory.GetParent throw an
-            ' ArgumentException, which is caught below.
+            ' ArgumentException, which is caught below. A drive root has no parent; its Nothing
+            ' makes the existence check throw an ArgumentNullException, caught the same way.
             If Await FileSystemHelper.DirectoryExistsAsync(openFolder) Then
 
                 ' フォルダが存在する場合、エクスプローラーでフォルダを開く
                 Process.Start("EXPLORER.EXE", openFolder)
             Else
-                If Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(openFolder).ToString()) Then
+                If Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(openFolder)?.ToString()) Then
                     Process.Start("EXPLORER.EXE", Directory.GetParent(openFolder).ToString())
                     mainWindow?.Snackbar1.MessageQueue.Enqueue("アクセスできないため、上層フォルダを表示しました。")
                 Else
@@ -116,7 +117,7 @@ Partial Public Class W1_KojiList : Inherits UserControl
                 ' フォルダが存在する場合、エクスプローラーでフォルダを開く
                 Process.Start("EXPLORER.EXE", openFolder)
             Else
-                If Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(openFolder).ToString()) Then
+                If Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(openFolder)?.ToString()) Then
                     Process.Start("EXPLORER.EXE", Directory.GetParent(openFolder).ToString())
                     mainWindow?.Snackbar1.MessageQueue.Enqueue("アクセスできないため、上層フォルダを表示しました。")
                 Else
