@@ -17,8 +17,8 @@ Public Class PrintDialogWindow
     Public Property Columns As List(Of ColumnInfo)
     Private Apps As New Settings
     ''' <summary>
-    ''' Settings file next to the executable. QsaveXml expects it and the element being written to
-    ''' exist already.
+    ''' Settings file next to the executable. QsaveXml writes it from Apps when it is missing, and
+    ''' expects the element being written to exist.
     ''' </summary>
     Private fileName As String = $"{AppDomain.CurrentDomain.BaseDirectory}\AppSettings\App_settings.config"
 
@@ -46,11 +46,11 @@ Public Class PrintDialogWindow
         Me.Columns = columns
 
         ' システム上のプリンターをComboBoxに追加
-        Dim printing As New System.Printing.PrintServer()
-        Dim printQueues As PrintQueueCollection = printing.GetPrintQueues()
-        For Each printQueue In printQueues
-            PrinterComboBox.Items.Add(printQueue.Name)
-        Next
+        Using printing As New System.Printing.PrintServer(), printQueues As PrintQueueCollection = printing.GetPrintQueues()
+            For Each printQueue In printQueues
+                PrinterComboBox.Items.Add(printQueue.Name)
+            Next
+        End Using
 
         ' デフォルトで最初のプリンターを選択
         If PrinterComboBox.Items.Count > 0 Then
@@ -105,7 +105,7 @@ Public Class PrintDialogWindow
 
         PageVisuals.Clear()
         ' pageCount stays 0 while pages are built. The real total is set after the loop, and
-        ' UpdateFooter then redraws the footers with it.
+        ' UpdateFooter then redraws the footers and headers with it.
         pageCount = 0
 
         Dim Header As String = Txt_Header.Text
@@ -167,9 +167,9 @@ Public Class PrintDialogWindow
             Dim rowHight As Double = rowHeight
             Dim currentX = startX
             ' A page starts before the first row and whenever a single-line row would cross the
-            ' bottom of the table area. A row that grows by wrapping is measured only after its
-            ' cells are drawn.
-            If currentPageVisual Is Nothing OrElse tableStartY + rowHight > margin + availableHeight Then
+            ' bottom of the table area, which starts below the title and its gap. A row that grows
+            ' by wrapping is measured only after its cells are drawn.
+            If currentPageVisual Is Nothing OrElse tableStartY + rowHight > margin + titleHeight + headerMargin + availableHeight Then
                 ' 新しいページを作成
                 If currentContext IsNot Nothing Then
                     currentContext.Close()
@@ -234,8 +234,9 @@ Public Class PrintDialogWindow
                         Dim formattedText As New FormattedText(line, System.Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, textTypeface, fontSize, textBrush, dpi)
                         totalTextHeight += formattedText.Height
                     Next
-                    ' Lines are centred within the row height known so far.
-                    Dim textY = tableStartY + (rowHight - totalTextHeight) / 2
+                    ' Lines are centred within the row height known so far; text taller than that
+                    ' starts at the row top, and the row grows below.
+                    Dim textY = tableStartY + Math.Max(0, (rowHight - totalTextHeight) / 2)
                     For Each line In wrappedText
                         Dim formattedText As New FormattedText(line, System.Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, textTypeface, fontSize, textBrush, dpi)
                         currentContext.DrawText(formattedText, New Point(currentX + rowPadding, textY))
@@ -252,14 +253,17 @@ Public Class PrintDialogWindow
             ' 列の境界線を描画
             Dim borderX = startX
             ' Stops one column short, so no border follows the last column. The outer left and
-            ' right edges get no vertical line.
+            ' right edges get no vertical line. Hidden columns take no width, as in the cells and
+            ' headers.
             For i = 0 To Columns.Count - 2 ' 最後の列の境界線は描画しない
-                Dim borderWidth = columnWidthRatios(i) * availableWidth
-                Dim borderPen As New Pen(Brushes.Black, 0.5) ' 黒い境界線
+                If Columns(i).IsVisible Then
+                    Dim borderWidth = columnWidthRatios(i) * availableWidth
+                    Dim borderPen As New Pen(Brushes.Black, 0.5) ' 黒い境界線
 
-                ' 垂直方向の境界線を描画
-                currentContext.DrawLine(borderPen, New Point(borderX + borderWidth, tableStartY), New Point(borderX + borderWidth, tableStartY + rowHight))
-                borderX += borderWidth
+                    ' 垂直方向の境界線を描画
+                    currentContext.DrawLine(borderPen, New Point(borderX + borderWidth, tableStartY), New Point(borderX + borderWidth, tableStartY + rowHight))
+                    borderX += borderWidth
+                End If
             Next
 
             ' 行の下部に罫線を描画
@@ -289,8 +293,8 @@ Public Class PrintDialogWindow
         DisplayPage(CurrentPageIndex)
 
         FitButton()
-        ' Runs after pageCount is final, so {TotalPages} and page numbers in the footer are
-        ' correct.
+        ' Runs after pageCount is final, so {TotalPages} and page numbers in the footer and
+        ' header are correct.
         UpdateFooter(Txt_Footer.Text)
     End Sub
     Private Function WrapText(text As String, maxWidth As Double, font As Typeface, fontSize As Double, dpi As Double) As List(Of String)
@@ -401,8 +405,8 @@ Public Class PrintDialogWindow
 
     ''' <summary>
     ''' Copies each page into a new visual, paints white over the footer band, and draws the footer
-    ''' with the final page number and total. The band is cleared even when the footer text is
-    ''' empty.
+    ''' with the final page number and total; the header is redrawn the same way. A band is
+    ''' cleared only when its text is not empty, as the layout reserves no band for empty text.
     ''' </summary>
     Public Sub UpdateFooter(footerText As String)
         Dim dpi = 96.0 ' 標準的なスクリーンDPI
@@ -421,7 +425,14 @@ Public Class PrintDialogWindow
                 Dim footerHeight = Apps.PDFTableFontSize * dpi / 96 * 1.5 ' フッターの高さ
 
                 ' フッター領域をクリア
-                context.DrawRectangle(Brushes.White, Nothing, New Rect(footerMarginX, pageHeight - footerMarginY - footerHeight, pageWidth - 2 * footerMarginX, footerHeight))
+                If Not String.IsNullOrEmpty(footerText) Then
+                    context.DrawRectangle(Brushes.White, Nothing, New Rect(footerMarginX, pageHeight - footerMarginY - footerHeight, pageWidth - 2 * footerMarginX, footerHeight))
+                End If
+                If Not String.IsNullOrEmpty(Txt_Header.Text) Then
+                    ' The title band is 1.2 times as tall, as its font is in UpdatePreview.
+                    context.DrawRectangle(Brushes.White, Nothing, New Rect(footerMarginX, footerMarginY, pageWidth - 2 * footerMarginX, footerHeight * 1.2))
+                    DrawHeaderFooter(context, Txt_Header.Text, footerMarginX, footerMarginY, pageWidth, dpi, True, i + 1, PageVisuals.Count)
+                End If
 
                 ' 新しいフッターテキストを描画
                 DrawHeaderFooter(context, footerText, footerMarginX, pageHeight - footerMarginY, pageWidth, dpi, False, i + 1, PageVisuals.Count)
@@ -697,40 +708,42 @@ Public Class PrintDialogWindow
         Dim selectedPrinterName As String = PrinterComboBox.SelectedItem?.ToString()
         If Not String.IsNullOrEmpty(selectedPrinterName) Then
             ' 選択されたプリンターキューを取得
-            Dim selectedPrinterQueue As PrintQueue = (New PrintServer()).GetPrintQueues().FirstOrDefault(Function(q) q.Name = selectedPrinterName)
+            Using printing As New PrintServer(), printQueues As PrintQueueCollection = printing.GetPrintQueues()
+                Dim selectedPrinterQueue As PrintQueue = printQueues.FirstOrDefault(Function(q) q.Name = selectedPrinterName)
 
-            If selectedPrinterQueue IsNot Nothing Then
-                ' PrintTicketを設定
-                Dim printTicket As New PrintTicket() With {
-            .PageOrientation = If(Apps.PDFRotate, PageOrientation.Landscape, PageOrientation.Portrait),
-            .CopyCount = Nud_Copies.Value ' コピー部数を設定
-        }
-
-                ' 印刷用のXpsDocumentWriterを作成
-                Dim xpsDocumentWriter As XpsDocumentWriter = PrintQueue.CreateXpsDocumentWriter(selectedPrinterQueue)
-
-                ' 印刷ジョブの作成
-                Dim document As New FixedDocument()
-                For Each pageVisual In PageVisuals
-                    Dim pageContent As New PageContent()
-                    Dim fixedPage As New FixedPage() With {
-                .Width = pageWidth,
-                .Height = pageHeight
+                If selectedPrinterQueue IsNot Nothing Then
+                    ' PrintTicketを設定
+                    Dim printTicket As New PrintTicket() With {
+                .PageOrientation = If(Apps.PDFRotate, PageOrientation.Landscape, PageOrientation.Portrait),
+                .CopyCount = Nud_Copies.Value ' コピー部数を設定
             }
-                    Dim vh As New VisualHost(pageVisual)
-                    fixedPage.Children.Add(vh)
-                    ' PageContent takes its FixedPage through IAddChild.
-                    CType(pageContent, IAddChild).AddChild(fixedPage)
-                    document.Pages.Add(pageContent)
-                Next
 
-                ' 印刷の実行
-                xpsDocumentWriter.Write(document.DocumentPaginator, printTicket)
+                    ' 印刷用のXpsDocumentWriterを作成
+                    Dim xpsDocumentWriter As XpsDocumentWriter = PrintQueue.CreateXpsDocumentWriter(selectedPrinterQueue)
 
-                ' ダイアログを閉じる
-                Me.Close()
+                    ' 印刷ジョブの作成
+                    Dim document As New FixedDocument()
+                    For Each pageVisual In PageVisuals
+                        Dim pageContent As New PageContent()
+                        Dim fixedPage As New FixedPage() With {
+                    .Width = pageWidth,
+                    .Height = pageHeight
+                }
+                        Dim vh As New VisualHost(pageVisual)
+                        fixedPage.Children.Add(vh)
+                        ' PageContent takes its FixedPage through IAddChild.
+                        CType(pageContent, IAddChild).AddChild(fixedPage)
+                        document.Pages.Add(pageContent)
+                    Next
 
-            End If
+                    ' 印刷の実行
+                    xpsDocumentWriter.Write(document.DocumentPaginator, printTicket)
+
+                    ' ダイアログを閉じる
+                    Me.Close()
+
+                End If
+            End Using
         End If
     End Sub
     Private Sub SaveXml()
@@ -743,8 +756,9 @@ Public Class PrintDialogWindow
         End Using
     End Sub
     Private Sub QsaveXml(Keys As String, val As String, kata As String)
-        ' Load throws if the file is missing. A missing element Keys leaves settings as Nothing,
-        ' and the SetValue call then fails.
+        ' A missing file is written from Apps first. A missing element Keys leaves settings as
+        ' Nothing, and the SetValue call then fails.
+        If Not IO.File.Exists(fileName) Then SaveXml()
         Dim xmlDocument As XDocument = XDocument.Load(fileName) ' XMLファイルを読み込む
 
         Dim rootElement As XElement = xmlDocument.Root ' ルート要素を取得
