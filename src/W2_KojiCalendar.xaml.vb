@@ -72,7 +72,12 @@ Public Class W2_KojiCalendar
         ' Attached to the whole control in the preview phase, so keys are seen before any child
         ' control gets them.
         AddHandler Me.PreviewKeyDown, AddressOf CalendarGrid_KeyUp ' グリッドのキーボードイベント
-        Call Koyomi()
+        Try
+            Call Koyomi()
+        Catch ex As Exception
+            ' Offline, or the holiday service failed: the projects are still shown, without holidays.
+            TryCast(Application.Current.MainWindow, MainWindow)?.Snackbar1.MessageQueue.Enqueue("祝日を取得できませんでした。")
+        End Try
         Call CalendarLoad()
         Call ShowCalendar()
         OpenLoad_flag = 1
@@ -193,142 +198,144 @@ Public Class W2_KojiCalendar
                     com.CommandText = "SELECT * FROM Table_Koji order by 開札日 desc"
                 End If
                 reader = com.ExecuteReader()
-                While reader.Read()
-                    If Fil_Kickoff.IsSelected = True Then
-                        'カレンダーに表示する項目を、AppoitmentsList に新しく追加する
-                        Dim Kickoffapp As New Appointment
-                        ' An empty string in the column skips that event for the row.
-                        If Not reader("Kickoff会議") = "" Then
-                            Kickoffapp.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            Kickoffapp.StartTime = DateTime.Parse(reader("Kickoff会議"))
-                            Kickoffapp.EndTime = DateTime.Parse(reader("Kickoff会議"))
-                            Kickoffapp.Subject = reader("工事件名").ToString()
-                            Kickoffapp.Icon = "Soccer"
-                            Kickoffapp.BackColor = Colors.Ivory
-                            Kickoffapp.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(Kickoffapp)
+                Using reader
+                    While reader.Read()
+                        If Fil_Kickoff.IsSelected = True Then
+                            'カレンダーに表示する項目を、AppoitmentsList に新しく追加する
+                            Dim Kickoffapp As New Appointment
+                            ' An empty string in the column skips that event for the row.
+                            If Not reader("Kickoff会議") = "" Then
+                                Kickoffapp.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                Kickoffapp.StartTime = DateTime.Parse(reader("Kickoff会議"))
+                                Kickoffapp.EndTime = DateTime.Parse(reader("Kickoff会議"))
+                                Kickoffapp.Subject = reader("工事件名").ToString()
+                                Kickoffapp.Icon = "Soccer"
+                                Kickoffapp.BackColor = Colors.Ivory
+                                Kickoffapp.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(Kickoffapp)
+                            End If
                         End If
-                    End If
-                    If Fil_Q1.IsSelected = True Then
-                        Dim q1 As New Appointment
-                        If Not reader("質問1") = "" Then
-                            q1.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            q1.StartTime = DateTime.Parse(reader("質問1"))
-                            q1.EndTime = DateTime.Parse(reader("質問1"))
-                            q1.Subject = reader("工事件名").ToString()
-                            q1.Icon = "HelpCircleOutline"
-                            q1.BackColor = Colors.Ivory
-                            q1.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(q1)
+                        If Fil_Q1.IsSelected = True Then
+                            Dim q1 As New Appointment
+                            If Not reader("質問1") = "" Then
+                                q1.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                q1.StartTime = DateTime.Parse(reader("質問1"))
+                                q1.EndTime = DateTime.Parse(reader("質問1"))
+                                q1.Subject = reader("工事件名").ToString()
+                                q1.Icon = "HelpCircleOutline"
+                                q1.BackColor = Colors.Ivory
+                                q1.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(q1)
+                            End If
                         End If
-                    End If
-                    If Fil_A1.IsSelected = True Then
-                        Dim a1 As New Appointment
-                        If Not reader("回答1") = "" Then
-                            a1.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            a1.StartTime = DateTime.Parse(reader("回答1"))
-                            a1.EndTime = DateTime.Parse(reader("回答1"))
-                            a1.Subject = reader("工事件名").ToString()
-                            a1.Icon = "AlphaACircleOutline"
-                            a1.BackColor = Colors.Ivory
-                            a1.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(a1)
+                        If Fil_A1.IsSelected = True Then
+                            Dim a1 As New Appointment
+                            If Not reader("回答1") = "" Then
+                                a1.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                a1.StartTime = DateTime.Parse(reader("回答1"))
+                                a1.EndTime = DateTime.Parse(reader("回答1"))
+                                a1.Subject = reader("工事件名").ToString()
+                                a1.Icon = "AlphaACircleOutline"
+                                a1.BackColor = Colors.Ivory
+                                a1.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(a1)
+                            End If
                         End If
-                    End If
-                    If Fil_Teisyutsu.IsSelected = True Then
-                        Dim Teisyutsuapp As New Appointment
-                        If Not reader("提案提出") = "" Then
-                            Teisyutsuapp.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            Teisyutsuapp.StartTime = DateTime.Parse(reader("提案提出"))
-                            Teisyutsuapp.EndTime = DateTime.Parse(reader("提案提出"))
-                            Teisyutsuapp.Subject = reader("工事件名").ToString()
-                            Teisyutsuapp.Icon = "FileClockOutline"
-                            Teisyutsuapp.BackColor = Colors.Ivory
-                            Teisyutsuapp.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(Teisyutsuapp)
+                        If Fil_Teisyutsu.IsSelected = True Then
+                            Dim Teisyutsuapp As New Appointment
+                            If Not reader("提案提出") = "" Then
+                                Teisyutsuapp.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                Teisyutsuapp.StartTime = DateTime.Parse(reader("提案提出"))
+                                Teisyutsuapp.EndTime = DateTime.Parse(reader("提案提出"))
+                                Teisyutsuapp.Subject = reader("工事件名").ToString()
+                                Teisyutsuapp.Icon = "FileClockOutline"
+                                Teisyutsuapp.BackColor = Colors.Ivory
+                                Teisyutsuapp.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(Teisyutsuapp)
+                            End If
                         End If
-                    End If
-                    If Fil_Kessai.IsSelected = True Then
-                        Dim ketsusai As New Appointment
-                        If Not reader("決裁会議") = "" Then
-                            ' The meeting value carries a time, so only its date goes into
-                            ' StartTime for the day match, and the time goes into the Subject.
-                            Dim kessaiDate As Date = ConvertToDateOnly(reader("決裁会議"))
-                            ketsusai.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            ketsusai.StartTime = kessaiDate
-                            ketsusai.EndTime = kessaiDate
-                            Dim nintaiStr As String = ParseDateTime(reader("決裁会議"))
-                            ketsusai.Subject = nintaiStr & " " & reader("工事件名")
-                            ketsusai.Icon = "MicrosoftTeams"
-                            ketsusai.BackColor = Colors.Honeydew
-                            ketsusai.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(ketsusai)
+                        If Fil_Kessai.IsSelected = True Then
+                            Dim ketsusai As New Appointment
+                            If Not reader("決裁会議") = "" Then
+                                ' The meeting value carries a time, so only its date goes into
+                                ' StartTime for the day match, and the time goes into the Subject.
+                                Dim kessaiDate As Date = ConvertToDateOnly(reader("決裁会議"))
+                                ketsusai.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                ketsusai.StartTime = kessaiDate
+                                ketsusai.EndTime = kessaiDate
+                                Dim nintaiStr As String = ParseDateTime(reader("決裁会議"))
+                                ketsusai.Subject = nintaiStr & " " & reader("工事件名")
+                                ketsusai.Icon = "MicrosoftTeams"
+                                ketsusai.BackColor = Colors.Honeydew
+                                ketsusai.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(ketsusai)
+                            End If
                         End If
-                    End If
-                    ' 入札日 and 開札日 have no empty check, so each row must hold a value
-                    ' DateTime.Parse accepts, or the exception ends the whole load.
-                    If Fil_Nyusatsu.IsSelected = True Then
-                        Dim nyusatsu As New Appointment
-                        nyusatsu.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                        nyusatsu.StartTime = DateTime.Parse(reader("入札日"))
-                        nyusatsu.EndTime = DateTime.Parse(reader("入札日"))
-                        nyusatsu.Subject = reader("工事件名").ToString()
-                        nyusatsu.Icon = "EmailLockOutline"
-                        nyusatsu.BackColor = Colors.Honeydew
-                        nyusatsu.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                        _myAppointmentsList.Add(nyusatsu)
-                    End If
-                    If Fil_Kaisatsu.IsSelected = True Then
-                        Dim kaisatsu As New Appointment
-                        kaisatsu.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                        kaisatsu.StartTime = DateTime.Parse(reader("開札日"))
-                        kaisatsu.EndTime = DateTime.Parse(reader("開札日"))
-                        kaisatsu.Subject = reader("工事件名").ToString()
-                        kaisatsu.Icon = "Gavel"
-                        kaisatsu.BackColor = Colors.Honeydew
-                        kaisatsu.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                        _myAppointmentsList.Add(kaisatsu)
-                    End If
-                    If Fil_Q2.IsSelected = True Then
-                        Dim q2 As New Appointment
-                        If Not reader("質問2") = "" Then
-                            q2.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            q2.StartTime = DateTime.Parse(reader("質問2"))
-                            q2.EndTime = DateTime.Parse(reader("質問2"))
-                            q2.Subject = reader("工事件名").ToString()
-                            q2.Icon = "HelpCircle"
-                            q2.BackColor = Colors.Honeydew
-                            q2.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(q2)
+                        ' 入札日 and 開札日 have no empty check, so each row must hold a value
+                        ' DateTime.Parse accepts, or the exception ends the whole load.
+                        If Fil_Nyusatsu.IsSelected = True Then
+                            Dim nyusatsu As New Appointment
+                            nyusatsu.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                            nyusatsu.StartTime = DateTime.Parse(reader("入札日"))
+                            nyusatsu.EndTime = DateTime.Parse(reader("入札日"))
+                            nyusatsu.Subject = reader("工事件名").ToString()
+                            nyusatsu.Icon = "EmailLockOutline"
+                            nyusatsu.BackColor = Colors.Honeydew
+                            nyusatsu.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                            _myAppointmentsList.Add(nyusatsu)
                         End If
-                    End If
-                    If Fil_A2.IsSelected = True Then
-                        Dim a2 As New Appointment
-                        If Not reader("回答2") = "" Then
-                            a2.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            a2.StartTime = DateTime.Parse(reader("回答2"))
-                            a2.EndTime = DateTime.Parse(reader("回答2"))
-                            a2.Subject = reader("工事件名").ToString()
-                            a2.Icon = "AlphaACircle"
-                            a2.BackColor = Colors.Honeydew
-                            a2.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(a2)
+                        If Fil_Kaisatsu.IsSelected = True Then
+                            Dim kaisatsu As New Appointment
+                            kaisatsu.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                            kaisatsu.StartTime = DateTime.Parse(reader("開札日"))
+                            kaisatsu.EndTime = DateTime.Parse(reader("開札日"))
+                            kaisatsu.Subject = reader("工事件名").ToString()
+                            kaisatsu.Icon = "Gavel"
+                            kaisatsu.BackColor = Colors.Honeydew
+                            kaisatsu.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                            _myAppointmentsList.Add(kaisatsu)
                         End If
-                    End If
-                    If Fil_Bugakari.IsSelected = True Then
-                        Dim bugakari As New Appointment
-                        If Not reader("歩掛資料") = "" Then
-                            bugakari.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
-                            bugakari.StartTime = DateTime.Parse(reader("歩掛資料"))
-                            bugakari.EndTime = DateTime.Parse(reader("歩掛資料"))
-                            bugakari.Subject = reader("工事件名").ToString()
-                            bugakari.Icon = "Excavator"
-                            bugakari.BackColor = Colors.Honeydew
-                            bugakari.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
-                            _myAppointmentsList.Add(bugakari)
+                        If Fil_Q2.IsSelected = True Then
+                            Dim q2 As New Appointment
+                            If Not reader("質問2") = "" Then
+                                q2.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                q2.StartTime = DateTime.Parse(reader("質問2"))
+                                q2.EndTime = DateTime.Parse(reader("質問2"))
+                                q2.Subject = reader("工事件名").ToString()
+                                q2.Icon = "HelpCircle"
+                                q2.BackColor = Colors.Honeydew
+                                q2.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(q2)
+                            End If
                         End If
-                    End If
-                End While
+                        If Fil_A2.IsSelected = True Then
+                            Dim a2 As New Appointment
+                            If Not reader("回答2") = "" Then
+                                a2.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                a2.StartTime = DateTime.Parse(reader("回答2"))
+                                a2.EndTime = DateTime.Parse(reader("回答2"))
+                                a2.Subject = reader("工事件名").ToString()
+                                a2.Icon = "AlphaACircle"
+                                a2.BackColor = Colors.Honeydew
+                                a2.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(a2)
+                            End If
+                        End If
+                        If Fil_Bugakari.IsSelected = True Then
+                            Dim bugakari As New Appointment
+                            If Not reader("歩掛資料") = "" Then
+                                bugakari.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
+                                bugakari.StartTime = DateTime.Parse(reader("歩掛資料"))
+                                bugakari.EndTime = DateTime.Parse(reader("歩掛資料"))
+                                bugakari.Subject = reader("工事件名").ToString()
+                                bugakari.Icon = "Excavator"
+                                bugakari.BackColor = Colors.Honeydew
+                                bugakari.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
+                                _myAppointmentsList.Add(bugakari)
+                            End If
+                        End If
+                    End While
+                End Using
                 com.Dispose()
             End Using
             con.Close()
@@ -353,8 +360,8 @@ Public Class W2_KojiCalendar
     End Sub
 
     ''' <summary>
-    ''' A value with seconds is cut to midnight. Any other form goes to DateTime.Parse and keeps its
-    ''' time, so "H:mm" without seconds would not match a day box.
+    ''' A value with seconds is cut to midnight. Any other form goes to DateTime.Parse and is cut to
+    ''' midnight too, so "H:mm" without seconds also matches its day box.
     ''' </summary>
     Public Shared Function ConvertToDateOnly(ByVal dateTimeStr As String) As DateTime
         Dim formats() As String = {"yyyy/MM/dd H:mm:ss", "yyyy/MM/dd HH:mm:ss"}
@@ -362,7 +369,7 @@ Public Class W2_KojiCalendar
         If DateTime.TryParseExact(dateTimeStr, formats, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
             Return dt.Date ' Date部分のみを返す
         Else
-            Return DateTime.Parse(dateTimeStr)
+            Return DateTime.Parse(dateTimeStr).Date
         End If
     End Function
 
@@ -393,8 +400,8 @@ Public Class W2_KojiCalendar
     }
 
     ''' <summary>
-    ''' Called from Win_Loaded with no catch, and blocks on .Result until the response arrives; a
-    ''' failed request or unparsable body propagates to the caller.
+    ''' Called from Win_Loaded, and blocks on .Result until the response arrives; a failed request
+    ''' or unparsable body propagates to Win_Loaded, which reports it and goes on.
     ''' </summary>
     Private Sub Koyomi() '暦データをkoyomiDataに入れる
         koyomiData.Clear()
@@ -497,9 +504,12 @@ Public Class W2_KojiCalendar
     End Sub
 
     ''' <summary>
-    ''' Every key, listed or not, redraws the grid and is marked handled.
+    ''' The listed keys redraw the grid and are marked handled; other keys, and keys typed into a
+    ''' text box, go on to the focused control.
     ''' </summary>
     Private Sub CalendarGrid_KeyUp(sender As Object, e As KeyEventArgs)  ' カレンダー上で、キーボード上下（先週、今週）左右（月前月、月翌月）
+        ' Keys typed into a text box, such as the client combo box, stay with it.
+        If TypeOf e.OriginalSource Is TextBox Then Exit Sub
         Select Case e.Key
             Case Key.Up
                 TopDay = TopDay.AddDays(-7) '  上ボタンは前週へ一週間分移動
@@ -523,6 +533,9 @@ Public Class W2_KojiCalendar
                 Dim firstOfDate As Date = Date.Today
                 Dim firstOfDateW As DayOfWeek = [Enum].Parse(GetType(DayOfWeek), firstOfDate.ToString("ddd")) ' 今日の曜日
                 TopDay = firstOfDate.AddDays(firstOfDateW * -1)
+            Case Else
+                ' Other keys are left to the control that has focus.
+                Exit Sub
         End Select
         Call ShowCalendar()
         CalendarGrid.Focus()
@@ -594,10 +607,12 @@ Public Class W2_KojiCalendar
                 Dim StrReject As String
                 com.CommandText = "SELECT DISTINCT 発注者 FROM Table_Koji"
                 reader = com.ExecuteReader()
-                While reader.Read()
-                    StrReject = reader("発注者")
-                    If StrReject <> "" Then Cmb_Orderer.Items.Add(StrReject)
-                End While
+                Using reader
+                    While reader.Read()
+                        StrReject = reader("発注者")
+                        If StrReject <> "" Then Cmb_Orderer.Items.Add(StrReject)
+                    End While
+                End Using
                 com.Dispose()
             End Using
             con.Close()
