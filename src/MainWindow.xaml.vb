@@ -190,20 +190,15 @@ Class MainWindow
             Dim tabName As String = selectedTab.Name
             Select Case tabName
                 Case "Tab_KojiList"
-                    Dim ucKojiList As New W1_KojiList()
-                    selectedTab.Content = ucKojiList
+                    selectedTab.Content = New W1_KojiList()
                 Case "Tab_KojiCalendar"
-                    Dim ucKojiCalendar As New W2_KojiCalendar()
-                    selectedTab.Content = ucKojiCalendar
+                    selectedTab.Content = New W2_KojiCalendar()
                 Case "Tab_App"
-                    Dim ucMAApp As New W3_App()
-                    selectedTab.Content = ucMAApp
+                    selectedTab.Content = New W3_App()
                 Case "Tab_Settings"
-                    Dim ucpsetting As New W4_Settigs()
-                    selectedTab.Content = ucpsetting
+                    selectedTab.Content = New W4_Settigs()
                 Case "Tab_KeyDocument"
-                    Dim ucSearch As New W5_KeyDocument()
-                    selectedTab.Content = ucSearch
+                    selectedTab.Content = New W5_KeyDocument()
             End Select
             ' タブをロード済みとしてマーク
             LoadedTabs.Add(selectedTab)
@@ -421,10 +416,10 @@ Class MainWindow
             Dim themeButton = TryCast(sender, RadioButton)
             ' Finds the first W1_KojiList in the visual tree, depth first. If the list tab has not
             ' been shown yet, nothing is applied or saved.
-            Dim toDoWindow = FindVisualChild(Of W1_KojiList)(Me)
-            If themeButton IsNot Nothing AndAlso toDoWindow IsNot Nothing Then
+            Dim kojiList = FindVisualChild(Of W1_KojiList)(Me)
+            If themeButton IsNot Nothing AndAlso kojiList IsNot Nothing Then
                 If themeButton.IsChecked = True Then
-                    Dim dockManager = DirectCast(toDoWindow.FindName("uxDockingManager"), DockingManager)
+                    Dim dockManager = DirectCast(kojiList.FindName("uxDockingManager"), DockingManager)
                     If dockManager IsNot Nothing Then
                         Select Case themeButton.Name
                             Case "ThemeMetro"
