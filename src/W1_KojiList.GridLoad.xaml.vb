@@ -125,14 +125,14 @@ Partial Public Class W1_KojiList
     Private Async Function DG_Koji_ShowAsync(comm As String, ParamArray parameters As SQLiteParameter()) As Task
         Dim tmpKojiIndexes As New List(Of KojiIndex)
         ' 統計情報を格納するための変数
-        Dim manzokuTotalCount As Integer = 0
-        Dim krTotalCount As Integer = 0
-        Dim shipperRejectedCount As Integer = 0  '●
+        Dim totalCount As Integer = 0
+        Dim wonCount As Integer = 0
+        Dim lostCount As Integer = 0  '●
         Dim unsubmittedBidCount As Integer = 0  '-
         Dim emptyResultCount As Integer = 0  '何もないのは？
 
-        Dim krTotalBiddingAmount As Long = 0
-        Dim shipperRejectedBiddingAmount As Long = 0  '●
+        Dim wonBidAmount As Long = 0
+        Dim lostBidAmount As Long = 0  '●
 
         ' SQLite接続文字列を生成
         Dim connectionString As String = $"Data Source={appSettings.DBPath}"
@@ -145,7 +145,7 @@ Partial Public Class W1_KojiList
             command.Parameters.AddRange(parameters)
             Using reader As SQLiteDataReader = CType(Await command.ExecuteReaderAsync(), SQLiteDataReader)
                 Dim imageUrl As String
-                Dim zhinochinAmount As Long
+                Dim bidAmount As Long
                 Dim kekkaValue As String
 
                 While Await reader.ReadAsync()
@@ -153,18 +153,18 @@ Partial Public Class W1_KojiList
                     imageUrl = GetImageUrl(reader("結果").ToString())
 
                     ' 入札金額を数値として取得
-                    zhinochinAmount = ParseBidAmount(reader("入札金額").ToString)
+                    bidAmount = ParseBidAmount(reader("入札金額").ToString)
 
 
                     kekkaValue = reader("結果").ToString()
 
                     Select Case kekkaValue
                         Case "●"
-                            shipperRejectedCount += 1
-                            shipperRejectedBiddingAmount += zhinochinAmount
+                            lostCount += 1
+                            lostBidAmount += bidAmount
                         Case "◎"
-                            krTotalCount += 1
-                            krTotalBiddingAmount += zhinochinAmount
+                            wonCount += 1
+                            wonBidAmount += bidAmount
                         Case "-"
                             unsubmittedBidCount += 1
                         Case ""
@@ -173,7 +173,7 @@ Partial Public Class W1_KojiList
 
                     ' KojiIndexの作成
                     tmpKojiIndexes.Add(CreateKojiIndex(reader, imageUrl))
-                    manzokuTotalCount += 1
+                    totalCount += 1
 
                 End While
             End Using
@@ -183,7 +183,7 @@ Partial Public Class W1_KojiList
 
                                          ' 統計情報の表示
                                          List1 = New Collections.ObjectModel.ObservableCollection(Of KojiIndex)(tmpKojiIndexes)
-                                         UpdateUI(manzokuTotalCount, krTotalCount, shipperRejectedCount, unsubmittedBidCount, emptyResultCount, krTotalBiddingAmount, shipperRejectedBiddingAmount)
+                                         UpdateUI(totalCount, wonCount, lostCount, unsubmittedBidCount, emptyResultCount, wonBidAmount, lostBidAmount)
                                      End Sub)
     End Function
 
