@@ -101,8 +101,6 @@ Public Class PrintDialogWindow
     ''' controls.
     ''' </summary>
     Private Sub UpdatePreview()
-        Dim Preve As Boolean = True
-
         PageVisuals.Clear()
         ' pageCount stays 0 while pages are built. The real total is set after the loop, and
         ' UpdateFooter then redraws the footers and headers with it.
@@ -118,7 +116,7 @@ Public Class PrintDialogWindow
             ' Portrait mode (A4)
             pageWidth = 210 / 25.4 * dpi ' A4 width in inches (210 mm)
             pageHeight = 297 / 25.4 * dpi ' A4 height in inches (297 mm)
-        ElseIf Apps.PDFRotate = Preve Then
+        ElseIf Apps.PDFRotate = True Then
             ' Landscape mode (A4)
             pageWidth = 297 / 25.4 * dpi ' A4 height in inches (297 mm)
             pageHeight = 210 / 25.4 * dpi ' A4 width in inches (210 mm)
@@ -164,12 +162,12 @@ Public Class PrintDialogWindow
         Next
 
         For Each item In DataGridContent
-            Dim rowHight As Double = rowHeight
+            Dim currentRowHeight As Double = rowHeight
             Dim currentX = startX
             ' A page starts before the first row and whenever a single-line row would cross the
             ' bottom of the table area, which starts below the title and its gap. A row that grows
             ' by wrapping is measured only after its cells are drawn.
-            If currentPageVisual Is Nothing OrElse tableStartY + rowHight > margin + titleHeight + headerMargin + availableHeight Then
+            If currentPageVisual Is Nothing OrElse tableStartY + currentRowHeight > margin + titleHeight + headerMargin + availableHeight Then
                 ' 新しいページを作成
                 If currentContext IsNot Nothing Then
                     currentContext.Close()
@@ -228,7 +226,7 @@ Public Class PrintDialogWindow
                     ' Padding is removed from both sides of the cell before wrapping.
                     Dim wrappedText As List(Of String) = WrapText(propertyValue, columnWidth - 2 * rowPadding, textTypeface, fontSize, dpi)
 
-                    Dim linesHight As Double = 0
+                    Dim linesHeight As Double = 0
                     Dim totalTextHeight As Double = 0
                     For Each line In wrappedText
                         Dim formattedText As New FormattedText(line, System.Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, textTypeface, fontSize, textBrush, dpi)
@@ -236,16 +234,16 @@ Public Class PrintDialogWindow
                     Next
                     ' Lines are centred within the row height known so far; text taller than that
                     ' starts at the row top, and the row grows below.
-                    Dim textY = tableStartY + Math.Max(0, (rowHight - totalTextHeight) / 2)
+                    Dim textY = tableStartY + Math.Max(0, (currentRowHeight - totalTextHeight) / 2)
                     For Each line In wrappedText
                         Dim formattedText As New FormattedText(line, System.Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, textTypeface, fontSize, textBrush, dpi)
                         currentContext.DrawText(formattedText, New Point(currentX + rowPadding, textY))
                         textY += formattedText.Height
-                        linesHight += formattedText.Height
+                        linesHeight += formattedText.Height
                     Next
                     ' The row grows to its tallest cell. Borders and the next row's position use
                     ' this grown height.
-                    rowHight = Math.Max(rowHight, linesHight)
+                    currentRowHeight = Math.Max(currentRowHeight, linesHeight)
                     currentX += columnWidth
                 End If
             Next
@@ -261,17 +259,17 @@ Public Class PrintDialogWindow
                     Dim borderPen As New Pen(Brushes.Black, 0.5) ' 黒い境界線
 
                     ' 垂直方向の境界線を描画
-                    currentContext.DrawLine(borderPen, New Point(borderX + borderWidth, tableStartY), New Point(borderX + borderWidth, tableStartY + rowHight))
+                    currentContext.DrawLine(borderPen, New Point(borderX + borderWidth, tableStartY), New Point(borderX + borderWidth, tableStartY + currentRowHeight))
                     borderX += borderWidth
                 End If
             Next
 
             ' 行の下部に罫線を描画
             Dim rowBorderPen As New Pen(Brushes.Black, 0.5) ' 黒い境界線
-            currentContext.DrawLine(rowBorderPen, New Point(margin, tableStartY + rowHight), New Point(pageWidth - margin, tableStartY + rowHight))
+            currentContext.DrawLine(rowBorderPen, New Point(margin, tableStartY + currentRowHeight), New Point(pageWidth - margin, tableStartY + currentRowHeight))
 
 
-            tableStartY += rowHight
+            tableStartY += currentRowHeight
             startX = margin
         Next
 
@@ -677,8 +675,8 @@ Public Class PrintDialogWindow
     Private Sub Cmb_Font_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If OpenLoad_flag = 1 Then
             ' The XAML items are ComboBoxItem, so Content holds the font name.
-            Dim sta As ComboBoxItem = DirectCast(Cmb_Font.SelectedItem, ComboBoxItem)
-            QsaveXml("PDFTableFont", sta.Content.ToString(), "str")
+            Dim selectedFont As ComboBoxItem = DirectCast(Cmb_Font.SelectedItem, ComboBoxItem)
+            QsaveXml("PDFTableFont", selectedFont.Content.ToString(), "str")
             UpdatePreview()
         End If
     End Sub
@@ -756,26 +754,26 @@ Public Class PrintDialogWindow
         End Using
     End Sub
     Private Sub QsaveXml(Keys As String, val As String, kata As String)
-        ' A missing file is written from Apps first. A missing element Keys leaves settings as
+        ' A missing file is written from Apps first. A missing element Keys leaves element as
         ' Nothing, and the SetValue call then fails.
         If Not IO.File.Exists(fileName) Then SaveXml()
         Dim xmlDocument As XDocument = XDocument.Load(fileName) ' XMLファイルを読み込む
 
         Dim rootElement As XElement = xmlDocument.Root ' ルート要素を取得
-        Dim settings As XElement = rootElement.Element(Keys) ' Settings要素を取得
+        Dim element As XElement = rootElement.Element(Keys) ' キーの要素を取得
         If kata = "str" Then
-            settings.SetValue(val)
+            element.SetValue(val)
         ElseIf kata = "int" Then
             ' Parse throws if val is not in the expected format. An unrecognised kata leaves the
             ' value unchanged but still saves the file.
             Dim answer As Integer = Integer.Parse(val)
-            settings.SetValue(answer)
+            element.SetValue(answer)
         ElseIf kata = "Dou" Then
             Dim answer As Double = Double.Parse(val)
-            settings.SetValue(answer)
+            element.SetValue(answer)
         ElseIf kata = "bool" Then
             Dim answer As Boolean = Boolean.Parse(val)
-            settings.SetValue(answer)
+            element.SetValue(answer)
         End If
         xmlDocument.Save(fileName) ' XMLファイルを保存
         ' Reloads Apps so the next UpdatePreview sees the value just written.
