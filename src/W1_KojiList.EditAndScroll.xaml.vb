@@ -65,8 +65,7 @@ Partial Public Class W1_KojiList
             End Select
             ' The default view is the one Dg_Koji.Items sorts through, so this is true only while
             ' a column sort is active. ColumnSortOff clears it again.
-            Dim SortingCount As Boolean = CollectionViewSource.GetDefaultView(Dg_Koji.ItemsSource).SortDescriptions.Count > 0
-            ColumnSort.IsEnabled = SortingCount
+            ColumnSort.IsEnabled = CollectionViewSource.GetDefaultView(Dg_Koji.ItemsSource).SortDescriptions.Count > 0
         Else
             e.Handled = True
         End If
@@ -543,9 +542,9 @@ Partial Public Class W1_KojiList
             ' マウスの右クリックボタンが押されている状態でドラッグされている場合の処理
             Dim currentPosition = e.GetPosition(Dg_Koji)
             Dim delta = lastPosition - currentPosition
-            ' Scrolling starts only after a move of more than 5 pixels on either axis. Once
-            ' isScrolling is set, every later move scrolls.
-            If isScrolling OrElse Math.Abs(delta.X) > 5 OrElse Math.Abs(delta.Y) > 5 Then
+            ' Scrolling starts only after a move of more than ScrollThreshold pixels on either
+            ' axis. Once isScrolling is set, every later move scrolls.
+            If isScrolling OrElse Math.Abs(delta.X) > ScrollThreshold OrElse Math.Abs(delta.Y) > ScrollThreshold Then
                 isScrolling = True
                 Dg_Koji.Cursor = Cursors.ScrollAll
                 rightClickTimer.Stop()
