@@ -55,10 +55,10 @@ Partial Public Class W1_KojiList
                     While reader.Read()
                         '決裁会議
                         If Not reader("決裁会議") = "" Then
-                            Dim Kanou As DateTime = reader("決裁会議")
+                            Dim meetingDate As DateTime = reader("決裁会議")
                             ' Using .Date drops any time part, so the marker lands on the calendar day
                             ' itself.
-                            Dim OneCal2 As New CalendarList With {.EventDay = Kanou.Date, .Icons = "MicrosoftTeams", .Tips = "決裁会議"}
+                            Dim OneCal2 As New CalendarList With {.EventDay = meetingDate.Date, .Icons = "MicrosoftTeams", .Tips = "決裁会議"}
                             List3.Add(OneCal2)
                         End If
                         '入札日
@@ -160,7 +160,7 @@ Partial Public Class W1_KojiList
                     ' without a comma has no index 1. A project without coordinates shows none.
                     Txt_IdoKeido.Text = ""
                     If Not Koji.緯度経度 = "" Then
-                        Dim latlong() As String = Koji.緯度経度.ToString.Split(CType(",", Char), StringSplitOptions.None)
+                        Dim latlong() As String = Koji.緯度経度.ToString.Split(","c, StringSplitOptions.None)
                         Dim idoText As Double = latlong(0)
                         Dim keidoText As Double = latlong(1)
                         Txt_IdoKeido.Text = $"{idoText:N6} N ,{keidoText:N6} E"
@@ -332,7 +332,7 @@ Partial Public Class W1_KojiList
 
     Private Sub MapStart(address As String)
         'マップを表示する
-        Dim latlong() As String = address.Split(CType(",", Char), StringSplitOptions.None)
+        Dim latlong() As String = address.Split(","c, StringSplitOptions.None)
         ' latlong(0) is latitude and latlong(1) is longitude, inserted as text without
         ' reformatting. Any MapProvider other than 0 or 1 leaves the browser unchanged.
         Select Case appSettings.MapProvider
@@ -378,7 +378,7 @@ Partial Public Class W1_KojiList
     Private Sub Set_IdoKeido()
         Try
             '10進数の緯度経度をコンマ区切り文字列に変換する
-            Dim latlong() As String = Txt_GetIdoKeido.Text.Split(CType(",", Char), StringSplitOptions.None)
+            Dim latlong() As String = Txt_GetIdoKeido.Text.Split(","c, StringSplitOptions.None)
             ' Non-numeric text or a missing comma throws before the UPDATE. The Catch then leaves
             ' Txt_GetIdoKeido filled so it can be corrected.
             Dim ido As Double = latlong(0)
@@ -420,14 +420,14 @@ Partial Public Class W1_KojiList
     Private Sub IntraStart(Koji As String)
         ' Removes Unicode "other number" characters, such as circled digits, from the project name
         ' before it is used as the lookup term.
-        Dim FiltetStr As String = Regex.Replace(Koji, "\p{No}", "")
+        Dim filteredStr As String = Regex.Replace(Koji, "\p{No}", "")
         Dim baseUrl As String = "http://203.0.113.17/eigyou/nyusatsu/result.asp?kanri=yes&no=&jimusho_mei=&koji_mei="
         ' On .NET 8, code page 932 (Shift_JIS) is available only after this provider is
         ' registered. Without it, GetEncoding(932) throws.
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Dim sjisEncoding As Encoding = Encoding.GetEncoding(932)
         ' The query value is percent-encoded as Shift_JIS bytes, not UTF-8.
-        Dim encodedFilteredStr As String = HttpUtility.UrlEncode(FiltetStr, sjisEncoding)
+        Dim encodedFilteredStr As String = HttpUtility.UrlEncode(filteredStr, sjisEncoding)
         Dim completeUrl As String = baseUrl & encodedFilteredStr
         WebView21.Source = New Uri(completeUrl)
     End Sub
