@@ -57,9 +57,9 @@ Partial Public Class W1_KojiList
                         ' split at the first "・", e.g. "A・B・C" adds "A" and "B・C". Contains keeps a
                         ' name from appearing twice when it turns up in several pairs.
                         If 0 <= reader.Item("積算担当").IndexOf("・") Then
-                            Dim tpt1 As Integer = reader.Item("積算担当").IndexOf("・")
-                            Dim str1 As String = reader.Item("積算担当").Substring(0, tpt1)
-                            Dim str2 As String = reader.Item("積算担当").Substring(tpt1 + 1)
+                            Dim index As Integer = reader.Item("積算担当").IndexOf("・")
+                            Dim str1 As String = reader.Item("積算担当").Substring(0, index)
+                            Dim str2 As String = reader.Item("積算担当").Substring(index + 1)
 
                             If Cmb_Stanto.Items.Contains(str1) = False Then Cmb_Stanto.Items.Add(str1)
                             If Cmb_Stanto.Items.Contains(str2) = False Then Cmb_Stanto.Items.Add(str2)
@@ -226,17 +226,17 @@ Partial Public Class W1_KojiList
                 ' "#FF8000". The swatch keeps the picked alpha until the next load, when the
                 ' colour reads back as opaque.
                 Dim str As String = String.Format("#{0:X2}{1:X2}{2:X2}", setColor.R, setColor.G, setColor.B)
-                QsaveXml("TodayColor", str.ToString, "str")
+                QsaveXml("TodayColor", str, "str")
             Case 1
                 Cp_Yesterday.Background = New SolidColorBrush(System.Windows.Media.Color.FromArgb(ColorPicker.Color.A, ColorPicker.Color.R, ColorPicker.Color.G, ColorPicker.Color.B))
                 Dim setColor As Drawing.Color = Drawing.Color.FromArgb(ColorPicker.Color.A, ColorPicker.Color.R, ColorPicker.Color.G, ColorPicker.Color.B)
                 Dim str As String = String.Format("#{0:X2}{1:X2}{2:X2}", setColor.R, setColor.G, setColor.B)
-                QsaveXml("YesterdayColor", str.ToString, "str")
+                QsaveXml("YesterdayColor", str, "str")
             Case 2
                 Cp_Soon.Background = New SolidColorBrush(System.Windows.Media.Color.FromArgb(ColorPicker.Color.A, ColorPicker.Color.R, ColorPicker.Color.G, ColorPicker.Color.B))
                 Dim setColor As Drawing.Color = Drawing.Color.FromArgb(ColorPicker.Color.A, ColorPicker.Color.R, ColorPicker.Color.G, ColorPicker.Color.B)
                 Dim str As String = String.Format("#{0:X2}{1:X2}{2:X2}", setColor.R, setColor.G, setColor.B)
-                QsaveXml("SoonColor", str.ToString, "str")
+                QsaveXml("SoonColor", str, "str")
         End Select
         ' QsaveXml has already reloaded appSettings, so the refresh that follows works from the
         ' newly saved colour.
@@ -320,11 +320,11 @@ Partial Public Class W1_KojiList
         End If
     End Sub
 
-    Private Sub SetupTimer(int As Integer)
+    Private Sub SetupTimer(minutes As Integer)
         ' The interval is in minutes, so SetupTimer(10) reloads every ten minutes. Background
         ' priority puts the reload behind input and rendering work. Each call creates a new timer
         ' and Tick handler, kept in the timer field so that DBAutoReload_OFF can stop it.
-        timer = New DispatcherTimer(DispatcherPriority.Background) With {.Interval = TimeSpan.FromMinutes(int)}
+        timer = New DispatcherTimer(DispatcherPriority.Background) With {.Interval = TimeSpan.FromMinutes(minutes)}
         AddHandler timer.Tick, Sub()
                                    DgView()
                                End Sub
@@ -382,8 +382,7 @@ Partial Public Class W1_KojiList
         If File.Exists(fileName) Then
             Dim serializer As New XmlSerializer(GetType(Settings))
             Using reader As New StreamReader(fileName, New UTF8Encoding(False))
-                Dim deserialized = DirectCast(serializer.Deserialize(reader), Settings)
-                appSettings = deserialized
+                appSettings = DirectCast(serializer.Deserialize(reader), Settings)
                 reader.Close()
             End Using
         Else
