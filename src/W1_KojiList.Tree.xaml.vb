@@ -98,51 +98,51 @@ Partial Public Class W1_KojiList
     '工種ツリー表示
     Private Async Sub Tv_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object))
 
-        Dim H3 As CTreeViewData
+        Dim selectedNode As CTreeViewData
 
-        H3 = Tv_Koji.SelectedItem
+        selectedNode = Tv_Koji.SelectedItem
 
         ' Nothing is selected while the tree is being rebuilt, so this does nothing.
-        If H3 Is Nothing Then
+        If selectedNode Is Nothing Then
 
         Else
-            If H3.Level = 0 Then
+            If selectedNode.Level = 0 Then
                 Dim sel As String = ""
 
                 ' Doubling single quotes keeps a name like O'Neil inside the literal as 'O''Neil'.
-                sel = "SELECT * FROM Table_Koji WHERE 開札日 >'" & Dtp_Filter.Text.Replace("'", "''") & "' and 発注者 = '" & H3.Name.ToString.Replace("'", "''") & "' order by 開札日 asc"
+                sel = "SELECT * FROM Table_Koji WHERE 開札日 >'" & Dtp_Filter.Text.Replace("'", "''") & "' and 発注者 = '" & selectedNode.Name.ToString.Replace("'", "''") & "' order by 開札日 asc"
 
                 '工事DG表示プロシージャ
                 Await DG_Koji_ShowAsync(sel)
 
 
-            ElseIf H3.Level = 1 Then
+            ElseIf selectedNode.Level = 1 Then
                 Dim sel As String = ""
 
                 ' Matching is by project name only, so every project with the same name appears in
                 ' the grid.
-                sel = "SELECT * FROM Table_Koji WHERE 工事件名 ='" & H3.Name.ToString.Replace("'", "''") & "'"
+                sel = "SELECT * FROM Table_Koji WHERE 工事件名 ='" & selectedNode.Name.ToString.Replace("'", "''") & "'"
 
                 '工事DG表示プロシージャ
                 Await DG_Koji_ShowAsync(sel)
 
                 If Lst_Map.IsSelected = True Then
 
-                    Txt_KojiNameMap.Text = H3.Name.ToString
-                    Lbl_KojiID.Content = H3.Id.ToString
-                    Txt_Maps.Text = H3.Map.ToString
-                    Txt_IdoKeido.Text = H3.IdoKeido.ToString
+                    Txt_KojiNameMap.Text = selectedNode.Name.ToString
+                    Lbl_KojiID.Content = selectedNode.Id.ToString
+                    Txt_Maps.Text = selectedNode.Map.ToString
+                    Txt_IdoKeido.Text = selectedNode.IdoKeido.ToString
 
                     ' The map opens only when coordinates are present; the text boxes are filled
                     ' either way.
-                    If H3.IdoKeido.ToString <> "" Then
-                        MapStart(H3.IdoKeido)
+                    If selectedNode.IdoKeido.ToString <> "" Then
+                        MapStart(selectedNode.IdoKeido)
 
                     End If
 
                 ElseIf Lst_Intra.IsSelected = True Then
 
-                    IntraStart(H3.Name)
+                    IntraStart(selectedNode.Name)
 
                 End If
 
