@@ -120,7 +120,7 @@ Public Class W2_KojiCalendar
         ' Alpha &H32 (50 of 255) gives a light tint of the theme colour for this month's headers;
         ' &H14 (20 of 255) is the fainter tint for today's body.
         Dim lightThemeColor As System.Windows.Media.Color = Color.FromArgb(&H32, themeColor.R, themeColor.G, themeColor.B)
-        Dim Mikanthe As System.Windows.Media.Color = Color.FromArgb(&H14, themeColor.R, themeColor.G, themeColor.B)
+        Dim todayBodyColor As System.Windows.Media.Color = Color.FromArgb(&H14, themeColor.R, themeColor.G, themeColor.B)
         For r As Integer = 0 To WC
             For c As Integer = 0 To 6
                 ' Cell offset is Row + c; row 2, column 3 is TopDay + 17 days.
@@ -147,7 +147,7 @@ Public Class W2_KojiCalendar
                     _Day.DayLabelRowBorder.Background = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush)
                     _Day.DayNumberLabel.Foreground = DirectCast(New BrushConverter().ConvertFrom("#FFFFFFFF"), SolidColorBrush)
                     _Day.DayNumberLabel.Content = TopDay.AddDays(Row + c).ToString("M/d") + "  Today"
-                    _Day.DayAppointmentsStack.Background = New SolidColorBrush(Mikanthe)
+                    _Day.DayAppointmentsStack.Background = New SolidColorBrush(todayBodyColor)
                 End If
                 ' 条件に一致する項目を抽出して、新しいリストにする。
                 If Me._myAppointmentsList IsNot Nothing Then
@@ -263,8 +263,8 @@ Public Class W2_KojiCalendar
                                 ketsusai.AppointmentID = reader("id") ' 実際では、ここでIDを入力することはないはず
                                 ketsusai.StartTime = kessaiDate
                                 ketsusai.EndTime = kessaiDate
-                                Dim nintaiStr As String = ParseDateTime(reader("決裁会議"))
-                                ketsusai.Subject = nintaiStr & " " & reader("工事件名")
+                                Dim meetingTime As String = ParseDateTime(reader("決裁会議"))
+                                ketsusai.Subject = meetingTime & " " & reader("工事件名")
                                 ketsusai.Icon = "MicrosoftTeams"
                                 ketsusai.BackColor = Colors.Honeydew
                                 ketsusai.ForeColor = TryCast(Application.Current.Resources("MaterialDesign.Brush.Primary"), SolidColorBrush).Color
@@ -469,8 +469,8 @@ Public Class W2_KojiCalendar
     Private Sub Calendar_MouseWheel(sender As Object, e As MouseWheelEventArgs)
         Dim StatmentFlag As Boolean = True
         ' Only the left Shift key switches the wheel from week steps to month steps.
-        Dim ctrlStatment As Boolean = Keyboard.IsKeyDown(Key.LeftShift)
-        Select Case ctrlStatment
+        Dim shiftDown As Boolean = Keyboard.IsKeyDown(Key.LeftShift)
+        Select Case shiftDown
             Case False
                 If e.Delta > 0 Then
                     'UP
@@ -539,7 +539,7 @@ Public Class W2_KojiCalendar
         End Select
         Call ShowCalendar()
         CalendarGrid.Focus()
-        CType(e, RoutedEventArgs).Handled = True
+        e.Handled = True
     End Sub
 
 #End Region
@@ -604,13 +604,13 @@ Public Class W2_KojiCalendar
         Using con As New SQLiteConnection("Data Source=" & appSettings.DBPath)
             con.Open()
             Using com As SQLiteCommand = con.CreateCommand()
-                Dim StrReject As String
+                Dim orderer As String
                 com.CommandText = "SELECT DISTINCT 発注者 FROM Table_Koji"
                 reader = com.ExecuteReader()
                 Using reader
                     While reader.Read()
-                        StrReject = reader("発注者")
-                        If StrReject <> "" Then Cmb_Orderer.Items.Add(StrReject)
+                        orderer = reader("発注者")
+                        If orderer <> "" Then Cmb_Orderer.Items.Add(orderer)
                     End While
                 End Using
                 com.Dispose()
@@ -740,14 +740,14 @@ Public Class W2_KojiCalendar
     Private Async Sub Appointment_Click(sender As Object, e As RoutedEventArgs)
         Dim dContent As DayBoxAppointmentControl = TryCast(sender, DayBoxAppointmentControl)
         ' 工事系イベントをクリックした時
-        If DirectCast(dContent.Tag, Object).Contains("祝日") = False Then
+        If dContent.Tag.Contains("祝日") = False Then
             ' The clicked project's id is written to KojiID before the dialog opens.
             Me.QsaveXml("KojiID", dContent.Tag, "str")
             Await DialogHost.Show(New KojiInfo(), "W2")
-        ElseIf DirectCast(dContent.Tag, Object).Contains("祝日") = True Then ''  祝日イベントをクリックした時
+        ElseIf dContent.Tag.Contains("祝日") = True Then ''  祝日イベントをクリックした時
             Dim Koyomi As New List(Of KeyValuePair(Of Date, String))
             ' キーから年を抽出する
-            Dim myKey As String = DirectCast(dContent.Tag, Object).Substring(DirectCast(dContent.Tag, Object).IndexOf("_") + 1)
+            Dim myKey As String = dContent.Tag.Substring(dContent.Tag.IndexOf("_") + 1)
             ' First four characters of the date part give the year whose holidays are listed.
             Dim CalYear As String = myKey.Substring(0, 4)
 
@@ -772,8 +772,8 @@ Public Class W2_KojiCalendar
             Next
             ' StringBuilderから文字列を取得する
             Dim mydayliststr As String = sb.ToString()
-            Dim NTime As Date = Date.Parse(DirectCast(dContent.Tag, Object).Substring(DirectCast(dContent.Tag, Object).IndexOf("_") + 1))
-            Await DialogHost.Show(New HolidayInfo(mydayliststr, NTime), "W2")
+            Dim holidayDate As Date = Date.Parse(dContent.Tag.Substring(dContent.Tag.IndexOf("_") + 1))
+            Await DialogHost.Show(New HolidayInfo(mydayliststr, holidayDate), "W2")
         End If
     End Sub
 #End Region
