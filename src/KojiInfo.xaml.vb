@@ -290,7 +290,7 @@ Public Class KojiInfo
 
         Dim koujimei As String = Txt_KojiName.Text
 
-        Dim mgScheme As String = "http://intranet.example/eigyou/nyusatsu/result.asp?kanri=yes&no=&jimusho_mei=&koji_mei="
+        Dim baseUrl As String = "http://intranet.example/eigyou/nyusatsu/result.asp?kanri=yes&no=&jimusho_mei=&koji_mei="
 
         '文字コードを指定するプロバイダーを作成
         System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
@@ -298,7 +298,7 @@ Public Class KojiInfo
         '.NETでは既定でサポートしていないため、登録して使用する必要がある。
         Dim enc As Encoding = Encoding.GetEncoding(932)
         ' The title is URL-encoded with code page 932 bytes rather than UTF-8.
-        Dim Source As String = mgScheme & HttpUtility.UrlEncode(koujimei, enc)
+        Dim Source As String = baseUrl & HttpUtility.UrlEncode(koujimei, enc)
 
         WV2.Source = New System.Uri(Source)
 
@@ -349,8 +349,7 @@ Public Class KojiInfo
             If Await FileSystemHelper.DirectoryExistsAsync(dir) Then
                 Process.Start("EXPLORER.EXE", dir)
             Else
-                Dim tmp = Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(dir)?.ToString)
-                If tmp = True Then
+                If Await FileSystemHelper.DirectoryExistsAsync(Directory.GetParent(dir)?.ToString) Then
                     Process.Start("EXPLORER.EXE", Directory.GetParent(dir).ToString)
                     Snackbar1.MessageQueue.Enqueue("アクセスできないため、上層フォルダを表示しました。")
                 Else

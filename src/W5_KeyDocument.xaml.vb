@@ -47,12 +47,12 @@ Public Class W5_KeyDocument
         ' The settings file is read again here so the tree does not depend on Setting_Load having
         ' run first.
         LoadXml()
-        Dim ExistDefaultYMD As Boolean = Await FileSystemHelper.DirectoryExistsAsync(appSettings.EigyoDefault)
+        Dim ExistEigyoFolder As Boolean = Await FileSystemHelper.DirectoryExistsAsync(appSettings.EigyoDefault)
         ' The folder must also contain docu.txt. A missing folder and a missing marker file show
         ' the same message.
         Dim ExistDocu As Boolean = Await FileSystemHelper.FileExistsAsync(appSettings.EigyoDefault & "\docu.txt")
         Dim parentWindow As MainWindow = TryCast(Application.Current.MainWindow, MainWindow)
-        If ExistDefaultYMD Then
+        If ExistEigyoFolder Then
             If ExistDocu Then
                 ' ItemsSource is cleared before the list is rebuilt. Assigning the same List
                 ' instance again would not refresh the tree, because a List sends no change
@@ -73,8 +73,8 @@ Public Class W5_KeyDocument
                     ' Only PDFs directly inside each subfolder are listed. A folder with no PDFs
                     ' still appears, with no children.
                     For Each filePath As String In Directory.GetFiles(appSettings.EigyoDefault & "\" & di.Name, "*.pdf")
-                        Dim fileName As String = Path.GetFileNameWithoutExtension(filePath)
-                        list.Add(New EigyoTVData With {.Name = fileName, .Parent = di.Name, .Icon = "FilePdfBox", .Level = 1})
+                        Dim pdfName As String = Path.GetFileNameWithoutExtension(filePath)
+                        list.Add(New EigyoTVData With {.Name = pdfName, .Parent = di.Name, .Icon = "FilePdfBox", .Level = 1})
                     Next
                     tviParent.Children = list
                     EigyoTVDatas.Add(tviParent)
