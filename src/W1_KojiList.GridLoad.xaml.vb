@@ -27,7 +27,7 @@ Imports System.Windows.Xps.Packaging
 Partial Public Class W1_KojiList
     Inherits UserControl
 
-#Region "地図情報　Get"
+#Region "ツリーデータ"
     ' TreeViewに表示するデータ
     Public Class CTreeViewData
         Public Property Id As Integer
@@ -108,7 +108,7 @@ Partial Public Class W1_KojiList
 
     End Sub
 #End Region
-#Region "液晶取り込み"
+#Region "一覧表示"
 
     Private Async Sub DgView()
         LoadXml()
@@ -121,7 +121,7 @@ Partial Public Class W1_KojiList
     End Sub
 
 #End Region
-#Region "入札dbに反映"
+#Region "一覧読み込み"
     Private Async Function DG_Koji_ShowAsync(comm As String, ParamArray parameters As SQLiteParameter()) As Task
         Dim tmpKojiIndexes As New List(Of KojiIndex)
         ' 統計情報を格納するための変数

@@ -10,7 +10,7 @@ Imports MaterialDesignThemes.Wpf
 
 Partial Public Class W1_KojiList : Inherits UserControl
 
-#Region "DGVヘッダータイトル設定"
+#Region "行の操作"
     Private Async Sub DGV_CellDoubleClick()
 
         Dim openFolder As String = Nothing

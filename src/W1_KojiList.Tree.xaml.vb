@@ -12,7 +12,7 @@ Imports Microsoft.Win32
 Partial Public Class W1_KojiList
     Inherits System.Windows.Controls.UserControl
 
-#Region "工事初期実行処理2"
+#Region "工事ツリー"
 
 
     Private Async Sub Tv_Koji_MakeAsync()

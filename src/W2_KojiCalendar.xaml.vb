@@ -699,7 +699,7 @@ Public Class W2_KojiCalendar
         End If
     End Sub
 
-#Region "App_Setting.xml処理 その1"
+#Region "App_Setting.xml処理"
     ''' <summary>
     ''' Replaces appSettings with a fresh copy from the file; the file must exist, or StreamReader
     ''' throws.
