@@ -263,16 +263,16 @@ Partial Public Class W1_KojiList
     Private Sub NewKoji()
         '新規 工事入力をする
 
-        'a.初期値をxmlに入れる
+        '初期値をxmlに入れる
         QsaveXml("KojiNew", "0", "str")
 
         'オーナー設定
         Dim Wd1 As New Wd1_KojiAdd With {.Owner = Window.GetWindow(Me)}
 
-        'm.wd1.ShowDialog()でウィンドウ投げる
+        'wd1.ShowDialog()でウィンドウ投げる
         Wd1.ShowDialog()
 
-        'd.DialogResult = trueの時、必要情報をコントロールからxmlに入れて、SQL Insert Command開始
+        'DialogResult = trueの時、必要情報をコントロールからxmlに入れて、SQL Insert Command開始
         If Wd1.DialogResult.Value Then
             Using conn As New SQLite.SQLiteConnection("Data Source=" & appSettings.DBPath)
                 'model connectio opne
@@ -424,7 +424,7 @@ Partial Public Class W1_KojiList
             '再びDB Data read & DataGrid View Refresh
             DgView()
             Tv_Koji_MakeAsync()
-        End If    ' --- End d.DialogResult = true ---
+        End If    ' --- End DialogResult = true ---
 
     End Sub
 
