@@ -161,9 +161,9 @@ Partial Public Class W1_KojiList
                     Txt_IdoKeido.Text = ""
                     If Not Koji.緯度経度 = "" Then
                         Dim latlong() As String = Koji.緯度経度.ToString.Split(","c, StringSplitOptions.None)
-                        Dim idoText As Double = latlong(0)
-                        Dim keidoText As Double = latlong(1)
-                        Txt_IdoKeido.Text = $"{idoText:N6} N ,{keidoText:N6} E"
+                        Dim ido As Double = latlong(0)
+                        Dim keido As Double = latlong(1)
+                        Txt_IdoKeido.Text = $"{ido:N6} N ,{keido:N6} E"
                         Call MapStart(Koji.緯度経度)
                     End If
                 ElseIf Lst_Intra.IsSelected = True Then
